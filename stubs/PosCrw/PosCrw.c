@@ -110,7 +110,8 @@ static int reader_present(const char *name)
     return 0;
 }
 
-/* Refuses the command on a bad handle, or when it needs a card and the slot is empty. */
+/* Refuses the command on a bad handle, or when it needs a card and the slot is empty. Commands
+   that read the card file anyway check the slot by loading it. */
 static int refused(int hDev, int needs_card)
 {
     return !device_valid(hDev) || (needs_card && !card_present());
@@ -226,7 +227,7 @@ int CRWReadMSData(int hDev, int *lpdwRet, int *lphFunction, int *dwTrack, int *d
 
     (void)dwTrack;
     (void)dwMove;
-    if (refused(hDev, 1) || !card_load(read_data, sizeof read_data, &face))
+    if (!device_valid(hDev) || !card_load(read_data, sizeof read_data, &face))
         return 1;
     free(face);
     read_size = (int)strlen(read_data);
@@ -266,7 +267,7 @@ int CRWWriteMSData(int hDev, int *lpdwRet, int *lphFunction, int *lpdwProgress)
     char stripe[4096], *face;
 
     (void)lpdwProgress;
-    if (refused(hDev, 1) || !card_load(stripe, sizeof stripe, &face))
+    if (!device_valid(hDev) || !card_load(stripe, sizeof stripe, &face))
         return 1;
     card_save(set_data, face);
     free(face);
@@ -278,7 +279,7 @@ int CRWMSDataVerify(int hDev, int *lpdwRet, int *lphFunction, int *lpdwProgress)
     char stripe[4096], *face;
 
     (void)lpdwProgress;
-    if (refused(hDev, 1) || !card_load(stripe, sizeof stripe, &face))
+    if (!device_valid(hDev) || !card_load(stripe, sizeof stripe, &face))
         return 1;
     free(face);
     verify_result = (int)strlen(stripe) != set_size || memcmp(stripe, set_data, set_size) != 0;
@@ -298,7 +299,7 @@ int CRWErasePrint(int hDev, int *lpdwRet, int *lphFunction)
 {
     char stripe[4096], *face;
 
-    if (refused(hDev, 1) || !card_load(stripe, sizeof stripe, &face))
+    if (!device_valid(hDev) || !card_load(stripe, sizeof stripe, &face))
         return 1;
     card_save(stripe, "");
     free(face);
@@ -336,7 +337,7 @@ int CRWPrint(int hDev, int *lpdwRet, int *lphFunction, int *lpdwProgress)
     char stripe[4096], *face, *printed;
 
     (void)lpdwProgress;
-    if (refused(hDev, 1) || !card_load(stripe, sizeof stripe, &face))
+    if (!device_valid(hDev) || !card_load(stripe, sizeof stripe, &face))
         return 1;
     printed = malloc(strlen(face) + (print_buffer ? strlen(print_buffer) : 0) + 1);
     strcpy(printed, face);
