@@ -8,6 +8,8 @@ Module Program
 
     Function Main(ByVal args() As String) As Integer
         Console.OutputEncoding = New System.Text.UTF8Encoding(False)
+        ' Mono のコードページ 932 には IBM 拡張漢字 (髙, 﨑) がないので、パッケージのエンコーディングを登録する。
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
         If args.Length < 2 Then
             Console.WriteLine("使い方: Example <point|nopoint|free> <connect|write|jal|nopoint|char> [Name=value ...]")
             Return 2

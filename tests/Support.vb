@@ -1,4 +1,16 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+<Assembly: TestFramework("CardReaderWriter.Tests.CodePagesTestFramework", "CardReaderWriter.Tests")>
+
+''' <summary>xunit's framework, which first registers the code-page encodings, once, before any test runs.</summary>
+Public Class CodePagesTestFramework
+    Inherits Sdk.XunitTestFramework
+
+    Public Sub New(messageSink As Abstractions.IMessageSink)
+        MyBase.New(messageSink)
+        ' Mono's code page 932 lacks the IBM extended kanji (髙, 﨑); the package's encoding holds them.
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
+    End Sub
+End Class
 
 ''' <summary>
 ''' Answers each dialog the library shows, in the order given, and keeps what each said. Under Mono
