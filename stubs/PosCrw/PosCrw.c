@@ -117,6 +117,11 @@ static int refused(int hDev, int needs_card)
     return !device_valid(hDev) || (needs_card && !card_present());
 }
 
+static int function_known(int hDev, int hFunction)
+{
+    return device_valid(hDev) && hFunction > 0 && functions[hFunction % MAX_FUNCTIONS].handle == hFunction;
+}
+
 static int function_start(int *lpdwRet, int *lphFunction, int result)
 {
     int handle = ++last_function;
@@ -190,7 +195,7 @@ int CRWInitial(int hDev, int *lpdwRet, int *lphFunction, int dwMode)
 
 int CRWResultFunction(int hDev, int hFunction, int *lpdwWinErr)
 {
-    if (!device_valid(hDev) || hFunction <= 0 || functions[hFunction % MAX_FUNCTIONS].handle != hFunction) {
+    if (!function_known(hDev, hFunction)) {
         *lpdwWinErr = ERROR_INVALID_HANDLE;
         return ERROR_INVALID_HANDLE;
     }
@@ -200,7 +205,7 @@ int CRWResultFunction(int hDev, int hFunction, int *lpdwWinErr)
 
 int CRWCloseFunction(int hDev, int hFunction)
 {
-    if (!device_valid(hDev) || hFunction <= 0 || functions[hFunction % MAX_FUNCTIONS].handle != hFunction)
+    if (!function_known(hDev, hFunction))
         return 1;
     functions[hFunction % MAX_FUNCTIONS].handle = 0;
     return 0;
