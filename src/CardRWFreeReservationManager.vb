@@ -283,7 +283,7 @@ Public Class CardRWFreeReservationManager
             ' シリアル識別をする
 
             ' ポートの設定（ボーレート、パリティ、データビット、ストップビット）
-            If ポート設定() = False Then Exit Sub
+            If ポート設定() = False Then Call CRWCloseDevice(lhDev) : lhDev = 0 : Exit Sub
 
         End If
 
@@ -494,6 +494,7 @@ ESC:
         Dim wFct As Integer
         Dim rc As Short
         Dim lRet As Integer
+        Dim lCount As Long
 
         Dim ODBCAdapter As New OdbcDataAdapter
         Dim ODBCTable As New DataTable
@@ -522,6 +523,9 @@ ESC:
                 Else
                     lhDev = CRWGetDeviceHandle(lhDev)
                 End If
+            Else
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                Exit Sub
             End If
 
         Else
@@ -537,6 +541,9 @@ ESC:
                 Else
                     lhDev = CRWGetDeviceHandle(lhDev)
                 End If
+            Else
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                Exit Sub
             End If
         End If
 
@@ -544,7 +551,7 @@ ESC:
             ' シリアルの場合
 
             ' ポートの設定（ボーレート、パリティ、データビット、ストップビット）
-            If ポート設定() = False Then Exit Sub
+            If ポート設定() = False Then GoTo Device_Close
         End If
 
         '********** Initial Open起動処理 **********
@@ -556,16 +563,22 @@ ESC:
             '通信回線を確立し、デバイスハンドルを取得
             rc = CRWInitial(lhDev, lWinErr, wFct, 0)
 
-            ' This loop has no count limit, unlike the connection test. It keeps polling until the
-            ' device reports 0.
+            ' As in the connection test, at most 101 results are checked, and a refused CRWInitial, a
+            ' Windows error or a final 997 closes the device.
             If rc = 0 Then
                 Do
+                    If lCount > 100 Then Exit Do
 
                     'レスポンス結果確認
                     lRet = CRWResultFunction(lhDev, wFct, lWinErr)
                     System.Windows.Forms.Application.DoEvents()
 
+                    lCount += 1
                 Loop Until lRet = 0
+            End If
+            If rc <> 0 Or lWinErr <> 0 Or lRet = 997 Then
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                GoTo Device_Close
             End If
 
             blnini = True
@@ -575,7 +588,7 @@ ESC:
         'コマンド起動
 
         'カード待ち起動
-        If CType(コマンド_カード待ち(), Boolean) = False Then Exit Sub
+        If CType(コマンド_カード待ち(), Boolean) = False Then GoTo Device_Close
 
         '印字処理
         PrintCard(sender, e)
@@ -594,6 +607,7 @@ ESC:
         End If
 
         ' デバイスのclose
+Device_Close:
         If CRWGetDeviceHandle(lhDev) <= 0 Then
             Call CRWCloseDevice(lhDev)
             lhDev = 0
@@ -611,6 +625,8 @@ ESC:
 
 Err_Handle:
         MsgBox(Err.Number & ":" & Err.Description & vbNewLine & "[cmdPoint_Click]", MsgBoxStyle.Critical, "ｴﾗｰ")
+        If lhDev <> 0 Then Call CRWCloseDevice(lhDev) : lhDev = 0
+        blnini = False
 
 
     End Sub
@@ -665,11 +681,10 @@ Err_Handle:
         If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
 
         Dim encoding As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding
-        ' bytData is now a 7-byte array, and its address is what CRWGetMSData receives. If the
-        ' reported length iLengh exceeds 7, GetString raises and the handler jumps to ESC.
-        bytData = encoding.GetBytes("0000000")
+        ' bytData keeps its 4097 bytes, room for any track's data, and its address is what
+        ' CRWGetMSData receives.
 
-        ' Pinned so the array cannot move while the DLL writes to the address taken from it.
+        ' Pinned so the array cannot move while the DLL writes to the address taken from it. ESC frees it.
         Dim handle As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(bytData, System.Runtime.InteropServices.GCHandleType.Pinned)
         Dim addrOfObj As System.IntPtr = handle.AddrOfPinnedObject()
         lpBuffer = addrOfObj.ToInt32()
@@ -742,20 +757,23 @@ Err_Handle:
             GoTo ESC
         End If
 
-        ' The ID goes to track 1 with a fixed size argument of 10.
-        rc = CRWSetMSData(lhDev, lWinErr, wFct, 1, 10, e.PatientID.ToString)  'カルテ№書き込み
+        ' The ID goes to track 1 with its own length as the size argument.
+        rc = CRWSetMSData(lhDev, lWinErr, wFct, 1, Len(e.PatientID.ToString), e.PatientID.ToString)  'カルテ№書き込み
         If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
 
         rc = CRWWriteMSData(lhDev, lWinErr, wFct, 1)    'カルテ№書き込み
         If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
 
-        ' Verification runs after the write. Only the call statuses are checked before printing
-        ' continues.
+        ' Verification runs after the write. Printing continues only when track 1 (lISO1) verified.
         rc = CRWMSDataVerify(lhDev, lWinErr, wFct, 5)        'MS書き込みデータ照合起動
         If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
 
         rc = CRWMSResultVerify(lhDev, lWinErr, wFct, lISO1, lISO2, lISO3, lJIS2) 'MS書き込みデータ取得
         If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If lISO1 <> 0 Then
+            MsgBox("磁気データを書き込めません。再度処理をしてください。", MsgBoxStyle.Critical, "ｴﾗｰ")
+            GoTo ESC
+        End If
 
         'カードの上書きに備えて印字データを消去
         rc = CRWErasePrint(lhDev, lWinErr, wFct)
@@ -925,19 +943,26 @@ Err_Handle:
 
 
         ' strMessage(0) stays unused, and indexes 1 to 3 hold the three messages. A Nothing
-        ' message has Len 0 and leaves its entry as Nothing.
+        ' message has Len 0 and leaves its entry as Nothing. A letter and its voicing mark (ｶﾞ) map
+        ' as one pair.
         For intI = 1 To Len(e.Message1)
-            strMessage(1) = strMessage(1) & fn_GetChr(Mid(e.Message1, intI, 1))
+            strMsg = Mid(e.Message1, intI, 2)
+            If fn_GetChr(strMsg) <> strMsg Then intI += 1 Else strMsg = Mid(e.Message1, intI, 1)
+            strMessage(1) = strMessage(1) & fn_GetChr(strMsg)
 
         Next intI
 
         For intI = 1 To Len(e.Message2)
-            strMessage(2) = strMessage(2) & fn_GetChr(Mid(e.Message2, intI, 1))
+            strMsg = Mid(e.Message2, intI, 2)
+            If fn_GetChr(strMsg) <> strMsg Then intI += 1 Else strMsg = Mid(e.Message2, intI, 1)
+            strMessage(2) = strMessage(2) & fn_GetChr(strMsg)
 
         Next intI
 
         For intI = 1 To Len(e.Message3)
-            strMessage(3) = strMessage(3) & fn_GetChr(Mid(e.Message3, intI, 1))
+            strMsg = Mid(e.Message3, intI, 2)
+            If fn_GetChr(strMsg) <> strMsg Then intI += 1 Else strMsg = Mid(e.Message3, intI, 1)
+            strMessage(3) = strMessage(3) & fn_GetChr(strMsg)
 
         Next intI
 
@@ -970,10 +995,12 @@ Err_Handle:
         If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
 
 
-' Reached on success as well as on failure. Only the function handle last stored in wFct is
-' closed.
+' Reached on success as well as on failure. A runtime error that jumped here is shown first. The
+' pinned buffer is freed, and only the function handle last stored in wFct is closed.
 ESC:
+        If Err.Number <> 0 Then MsgBox(Err.Number & ":" & Err.Description & vbNewLine & "[PrintCard]", MsgBoxStyle.Critical, "ｴﾗｰ")
         On Error GoTo 0
+        If handle.IsAllocated Then handle.Free()
         If wFct <> 0 And lhDev <> 0 Then Call CRWCloseFunction(lhDev, wFct)
 
     End Sub

@@ -147,6 +147,7 @@ Public Class CardRWManager
         ' open.
         If USEDEVICE = "0" Then
             If Not ポート設定() Then
+                CRWCloseDevice(lhDev) : lhDev = 0
                 logList.Add(EXITSUB, "ポート設定")
                 Exit Sub
             End If
@@ -270,8 +271,8 @@ Check_Error:
         Return False
     End Function
     ''' <summary>
-    ''' Waits, pumping messages, until the device ends the card wait. Returns False only when
-    ''' CRWWaitForCard does not return 0 or an error is raised.
+    ''' Waits, pumping messages, until the device ends the card wait. Returns False when
+    ''' CRWWaitForCard does not return 0, the device reports 6 (redo) or an error is raised.
     ''' </summary>
     Private Shared Function コマンド_カード待ち() As Boolean
 
@@ -290,7 +291,7 @@ Check_Error:
                 If iRet = 6 Then
                     コマンド_カード待ち = False
                     MsgBox("再度処理をしてください。", vbCritical, "ｴﾗｰ")
-                    iRet = 0
+                    GoTo Check_Error
                 End If
             Loop While iRet <> 0
             コマンド_カード待ち = True
@@ -314,6 +315,7 @@ Check_Error:
         Dim iWinErr As Integer, result As Short
         Dim ODP As New Odbc.OdbcDataAdapter, ODD As New DataTable
         Dim hFunction As String
+        Dim count As Long = 0
         On Error GoTo Check_Error
         ' Issuing is blocked only before the start date. On the start date itself it is allowed,
         ' since both sides are compared as dates without time.
@@ -335,6 +337,10 @@ Check_Error:
                     lhDev = CRWGetDeviceHandle(lhDev)
                 End If
 
+            Else
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                logList.Add(EXITSUB, "接続失敗")
+                Exit Sub
             End If
         Else
             hFunction = SERIAL_NO
@@ -345,33 +351,44 @@ Check_Error:
                 Else
                     lhDev = CRWGetDeviceHandle(lhDev)
                 End If
+            Else
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                logList.Add(EXITSUB, "接続失敗")
+                Exit Sub
             End If
         End If
 
         If USEDEVICE = "0" Then
             If Not ポート設定() Then
                 logList.Add(EXITSUB, "ポート設定()")
-                Exit Sub
+                GoTo Device_Close
             End If
         End If
 
         'イニシャライズ処理
         If Not blnini Then
-            ' Unlike the connection check, this poll has no count limit and runs until the device
-            ' returns 0.
+            ' As in the connection check, the poll stops after 101 results. A refused CRWInitial, a
+            ' Windows error or a final 997 closes the device.
             result = CRWInitial(lhDev, iWinErr, hFunc1, 0)
             If result = 0 Then
                 Do
+                    If count > 100 Then Exit Do
                     iRet = CRWResultFunction(lhDev, hFunc1, iWinErr)
                     Application.DoEvents()
+                    count += 1
                 Loop While iRet <> 0
+            End If
+            If result <> 0 Or iWinErr <> 0 Or iRet = 997 Then
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                logList.Add(EXITSUB, "CRWInitial")
+                GoTo Device_Close
             End If
             blnini = True
         End If
 
         If Not コマンド_カード待ち() Then
             logList.Add(EXITSUB, "コマンド_カード待ち()")
-            Exit Sub
+            GoTo Device_Close
         End If
 
 
@@ -387,6 +404,7 @@ Check_Error:
             Loop While iRet <> 0
         End If
 
+Device_Close:
         If CRWGetDeviceHandle(lhDev) <= 0 Then
             CRWCloseDevice(lhDev)
             lhDev = 0
@@ -402,6 +420,8 @@ Check_Error:
         Exit Sub
 Check_Error:
         MsgBox(Err.Number & ":" & Err.Description & vbCrLf & "[cmdPoint_Click]", vbCritical, "ｴﾗｰ")
+        If lhDev <> 0 Then CRWCloseDevice(lhDev) : lhDev = 0
+        blnini = False
         Exit Sub
 
 
@@ -531,11 +551,12 @@ notPrinted:
 
         ' The stripe is written and verified before the printed face is touched. If any of these
         ' steps fails, the card keeps its old print.
-        If Not Print_CRWResultFunction(CRWSetMSData(lhDev, iWinErr, hFunc, 1, 10, e.PatientID.ToString), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWSetMSData(lhDev, iWinErr, hFunc, 1, Len(e.PatientID.ToString), e.PatientID.ToString), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWWriteMSData(lhDev, iWinErr, hFunc, 1), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
         If Not Print_CRWResultFunction(CRWMSDataVerify(lhDev, iWinErr, hFunc, 5), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWMSResultVerify(lhDev, iWinErr, hFunc, sISO1, sISO2, sISO3, sJIS2), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If sISO1 <> 0 Then MsgBox("磁気データを書き込めません。再度処理をしてください。", vbCritical, "ｴﾗｰ") : GoTo Check_Error
         If Not Print_CRWResultFunction(CRWErasePrint(lhDev, iWinErr, hFunc), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWPrintBufferClear(lhDev, iWinErr, hFunc), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
@@ -704,16 +725,22 @@ notPrinted:
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 210, rowPosition, 1, wkNextTime), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "NextVisitTime") : GoTo Check_Error
         rowPosition += 35
 
-        ' Every message character goes through fn_GetChr; characters it does not map pass through
-        ' unchanged.
+        ' Every message character goes through fn_GetChr, a letter and its voicing mark (ｶﾞ) as one
+        ' pair; characters it does not map pass through unchanged.
         For j = 1 To Len(e.Message1)
-            strMessage(1) &= fn_GetChr(Mid(e.Message1, j, 1))
+            Temp = Mid(e.Message1, j, 2)
+            If fn_GetChr(Temp) <> Temp Then j += 1 Else Temp = Mid(e.Message1, j, 1)
+            strMessage(1) &= fn_GetChr(Temp)
         Next j
         For j = 1 To Len(e.Message2)
-            strMessage(2) &= fn_GetChr(Mid(e.Message2, j, 1))
+            Temp = Mid(e.Message2, j, 2)
+            If fn_GetChr(Temp) <> Temp Then j += 1 Else Temp = Mid(e.Message2, j, 1)
+            strMessage(2) &= fn_GetChr(Temp)
         Next j
         For j = 1 To Len(e.Message3)
-            strMessage(3) &= fn_GetChr(Mid(e.Message3, j, 1))
+            Temp = Mid(e.Message3, j, 2)
+            If fn_GetChr(Temp) <> Temp Then j += 1 Else Temp = Mid(e.Message3, j, 1)
+            strMessage(3) &= fn_GetChr(Temp)
         Next j
 
         Str = strMessage(1)
@@ -740,9 +767,10 @@ notPrinted:
         If Not Print_CRWResultFunction(CRWPrint(lhDev, iWinErr, hFunc, 7), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
 ' Reached both by falling through after CRWPrint and by every GoTo, so this is the cleanup for
-' success and failure alike. On Error GoTo 0 comes first, so an error in the cleanup itself goes
-' to the caller instead of jumping back to this label.
+' success and failure alike. A runtime error that jumped here is shown first. Then On Error GoTo 0,
+' so an error in the cleanup itself goes to the caller instead of jumping back to this label.
 Check_Error:
+        If Err.Number <> 0 Then MsgBox(Err.Number & ":" & Err.Description & vbCrLf & "[PrintCard]", vbCritical, "ｴﾗｰ")
         On Error GoTo 0
         If pin.IsAllocated Then pin.Free()
         If hFunc <> 0 And lhDev <> 0 Then CRWCloseFunction(lhDev, hFunc)
@@ -1023,6 +1051,7 @@ Check_Error:
         Dim iWinErr As Integer, result As Short
         Dim ODP As New Odbc.OdbcDataAdapter, ODD As New DataTable
         Dim hFunction As String
+        Dim count As Long = 0
         On Error GoTo Check_Error
 
         If Now.Date < e.StartDate.Date Then
@@ -1041,6 +1070,9 @@ Check_Error:
                     lhDev = CRWGetDeviceHandle(lhDev)
                 End If
 
+            Else
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                Exit Sub
             End If
         Else
             hFunction = SERIAL_NO
@@ -1050,11 +1082,14 @@ Check_Error:
                 Else
                     lhDev = CRWGetDeviceHandle(lhDev)
                 End If
+            Else
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                Exit Sub
             End If
         End If
 
         If USEDEVICE = "0" Then
-            If Not ポート設定() Then Exit Sub
+            If Not ポート設定() Then GoTo Device_Close
         End If
 
         'イニシャライズ処理
@@ -1062,14 +1097,20 @@ Check_Error:
             result = CRWInitial(lhDev, iWinErr, hFunc1, 0)
             If result = 0 Then
                 Do
+                    If count > 100 Then Exit Do
                     iRet = CRWResultFunction(lhDev, hFunc1, iWinErr)
                     Application.DoEvents()
+                    count += 1
                 Loop While iRet <> 0
+            End If
+            If result <> 0 Or iWinErr <> 0 Or iRet = 997 Then
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                GoTo Device_Close
             End If
             blnini = True
         End If
 
-        If Not コマンド_カード待ち() Then Exit Sub
+        If Not コマンド_カード待ち() Then GoTo Device_Close
 
         PrintCardNoPoint(sender, e, cardPrintStartPosition)
         'カード取り出し
@@ -1081,6 +1122,7 @@ Check_Error:
             Loop While iRet <> 0
         End If
 
+Device_Close:
         If CRWGetDeviceHandle(lhDev) <= 0 Then
             CRWCloseDevice(lhDev)
             lhDev = 0
@@ -1094,6 +1136,8 @@ Check_Error:
         Exit Sub
 Check_Error:
         MsgBox(Err.Number & ":" & Err.Description & vbCrLf & "[cmdPoint_Click]", vbCritical, "ｴﾗｰ")
+        If lhDev <> 0 Then CRWCloseDevice(lhDev) : lhDev = 0
+        blnini = False
         Exit Sub
 
 
@@ -1123,6 +1167,7 @@ Check_Error:
         Dim strMessage(3) As String
         Dim wkName As String = ""
         Dim bLong As Boolean
+        Dim Temp As String
 
         On Error GoTo Check_Error
 
@@ -1189,11 +1234,12 @@ notPrinted:
             End If
         End If
 
-        If Not Print_CRWResultFunction(CRWSetMSData(lhDev, iWinErr, hFunc, 1, 10, e.PatientID.ToString), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWSetMSData(lhDev, iWinErr, hFunc, 1, Len(e.PatientID.ToString), e.PatientID.ToString), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWWriteMSData(lhDev, iWinErr, hFunc, 1), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
         If Not Print_CRWResultFunction(CRWMSDataVerify(lhDev, iWinErr, hFunc, 5), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWMSResultVerify(lhDev, iWinErr, hFunc, sISO1, sISO2, sISO3, sJIS2), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If sISO1 <> 0 Then MsgBox("磁気データを書き込めません。再度処理をしてください。", vbCritical, "ｴﾗｰ") : GoTo Check_Error
         If Not Print_CRWResultFunction(CRWErasePrint(lhDev, iWinErr, hFunc), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWPrintBufferClear(lhDev, iWinErr, hFunc), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
@@ -1269,13 +1315,19 @@ notPrinted:
         rowPosition += 30
 
         For j = 1 To Len(e.Message1)
-            strMessage(1) &= fn_GetChr(Mid(e.Message1, j, 1))
+            Temp = Mid(e.Message1, j, 2)
+            If fn_GetChr(Temp) <> Temp Then j += 1 Else Temp = Mid(e.Message1, j, 1)
+            strMessage(1) &= fn_GetChr(Temp)
         Next j
         For j = 1 To Len(e.Message2)
-            strMessage(2) &= fn_GetChr(Mid(e.Message2, j, 1))
+            Temp = Mid(e.Message2, j, 2)
+            If fn_GetChr(Temp) <> Temp Then j += 1 Else Temp = Mid(e.Message2, j, 1)
+            strMessage(2) &= fn_GetChr(Temp)
         Next j
         For j = 1 To Len(e.Message3)
-            strMessage(3) &= fn_GetChr(Mid(e.Message3, j, 1))
+            Temp = Mid(e.Message3, j, 2)
+            If fn_GetChr(Temp) <> Temp Then j += 1 Else Temp = Mid(e.Message3, j, 1)
+            strMessage(3) &= fn_GetChr(Temp)
         Next j
 
         Str = strMessage(1)
@@ -1296,6 +1348,7 @@ notPrinted:
         If Not Print_CRWResultFunction(CRWPrint(lhDev, iWinErr, hFunc, 7), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
 Check_Error:
+        If Err.Number <> 0 Then MsgBox(Err.Number & ":" & Err.Description & vbCrLf & "[PrintCardNoPoint]", vbCritical, "ｴﾗｰ")
         On Error GoTo 0
         ' Same cleanup as PrintCard: it runs on success and on every GoTo.
         If pin.IsAllocated Then pin.Free()

@@ -118,7 +118,7 @@ Public Class CardRWManagerNoPoint
 
         If USEDEVICE = "0" Then
             'ポート設定
-            If Not ポート設定() Then Exit Sub
+            If Not ポート設定() Then Call CRWCloseDevice(lhDev) : lhDev = 0 : Exit Sub
         End If
 
         ' blnini True means CRWInitial has already run on the open handle. It is cleared whenever
@@ -251,7 +251,7 @@ E_Rtn:
     ''' <summary>
     ''' Waits for a card and polls until the result is 0, closing the function handle on every exit.
     ''' Returns False when CRWWaitForCard itself fails. A result of 6 shows a retry message and ends
-    ''' the wait.
+    ''' the wait with False.
     ''' </summary>
     Private Shared Function コマンド_カード待ち() As Boolean
 		Dim dwParam As Integer
@@ -271,7 +271,7 @@ E_Rtn:
                 If dwParam = 6 Then
                     コマンド_カード待ち = False
                     MsgBox("再度処理をしてください。", MsgBoxStyle.Critical, "ｴﾗｰ")
-                    dwParam = 0
+                    GoTo E_Rtn
                 End If
             Loop While dwParam <> 0
             コマンド_カード待ち = True
@@ -301,6 +301,7 @@ E_Rtn:
 		Dim dwRet As Integer
         Dim m_da As New OdbcDataAdapter
         Dim m_ds As New DataTable
+        Dim lp As Long
 
         On Error GoTo E_Rtn
 
@@ -318,6 +319,8 @@ E_Rtn:
         If USEDEVICE = "0" Then
             'アドレス番号
             If CRWOpenDevice(DEVICE) = -1 Then
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                Exit Sub
             Else
                 If CRWGetDeviceHandle(lhDev) <> 0 Then
                     lhDev = CRWGetDeviceHandle(lhDev)
@@ -327,6 +330,8 @@ E_Rtn:
         Else
             'シリアル番号
             If CRWOpenDevice(SERIAL_NO) = -1 Then
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                Exit Sub
             Else
                 If CRWGetDeviceHandle(lhDev) <> 0 Then
                     lhDev = CRWGetDeviceHandle(lhDev)
@@ -337,20 +342,29 @@ E_Rtn:
 
         If USEDEVICE = "0" Then
             'ポート設定
-            If Not ポート設定() Then Exit Sub
+            If Not ポート設定() Then GoTo Device_Close
         End If
 
+        ' As in the connection test, a refused CRWInitial, a Windows error or a result still 997
+        ' after 101 polls closes the device.
         If blnini = False Then
             'カード処理開始
             dwReadBuf = 0
             iSts = CRWInitial(lhDev, dwRet, lFunction, dwReadBuf)
             If iSts <> 0 Then
+                MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                GoTo Device_Close
             Else
                 Do
+                    If lp > 100 Then Exit Do
                     dwParam = CRWResultFunction(lhDev, lFunction, lWinErr)
                     System.Windows.Forms.Application.DoEvents()
+                    lp = lp + 1
                 Loop While dwParam
-
+                If lWinErr <> 0 Or dwParam = 997 Then
+                    MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
+                    GoTo Device_Close
+                End If
             End If
             '初期化
             blnini = True
@@ -358,7 +372,7 @@ E_Rtn:
         End If
 
         'カード待ち
-        If Not コマンド_カード待ち() Then Exit Sub
+        If Not コマンド_カード待ち() Then GoTo Device_Close
 
         PrintCard(sender, e)
 
@@ -373,6 +387,7 @@ E_Rtn:
             Loop While dwParam
         End If
 
+Device_Close:
         If CRWGetDeviceHandle(lhDev) > 0 Then
             lhDev = CRWGetDeviceHandle(lhDev)
             Call CRWCloseDevice(lhDev) : lhDev = 0
@@ -384,14 +399,16 @@ E_Rtn:
 
 E_Rtn:
 	MsgBox(Err.Number & ":" & Err.Description + vbCrLf + "[cmdPoint_Click]", MsgBoxStyle.Critical + vbOKOnly, "ｴﾗｰ")
+        If lhDev <> 0 Then Call CRWCloseDevice(lhDev) : lhDev = 0
+        blnini = False
 		Exit Sub
 	End Sub
 
 	''' <summary>
 	''' Writes the patient ID to the stripe, then erases and prints the card face. It changes
 	''' e.PatientName in place (kana substitution, escape prefix, "様" suffix), so the caller sees
-	''' the altered value afterwards. Every failure or "No" answer jumps to E_Rtn, which only closes
-	''' the function handle, so no error reaches the caller.
+	''' the altered value afterwards. Every failure or "No" answer jumps to E_Rtn, which shows a runtime
+	''' error and closes the function handle, so no error reaches the caller.
 	''' </summary>
 	Private Shared Sub PrintCard(ByVal sender As Object, ByVal e As WritePointCardEventArgs)
         Dim lpData1 As Integer
@@ -516,7 +533,7 @@ E_Rtn:
         End If
 
         '磁気データセット
-        iSts = CRWSetMSData(lhDev, dwprogress, lFunction, 1, 10, e.PatientID.ToString)
+        iSts = CRWSetMSData(lhDev, dwprogress, lFunction, 1, Len(e.PatientID.ToString), e.PatientID.ToString)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
@@ -531,6 +548,10 @@ E_Rtn:
         End If
         iSts = CRWMSResultVerify(lhDev, dwprogress, lFunction, lpData1, lpData2, lpData3, lpData4)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
+            GoTo E_Rtn
+        End If
+        If lpData1 <> 0 Then
+            MsgBox("磁気データを書き込めません。再度処理をしてください。", MsgBoxStyle.Critical, "ｴﾗｰ")
             GoTo E_Rtn
         End If
 
@@ -657,15 +678,21 @@ E_Rtn:
         End If
         lpData = lpData + 35
 
-        '文字コード変換
+        '文字コード変換 (ｶﾞ のように濁点・半濁点の付く文字は二文字で一つのコード)
         For lp = 1 To Len(e.Message1)
-            sData(1) = sData(1) + fn_GetChr(Mid(e.Message1, lp, 1))
+            msg4 = Mid(e.Message1, lp, 2)
+            If fn_GetChr(msg4) <> msg4 Then lp = lp + 1 Else msg4 = Mid(e.Message1, lp, 1)
+            sData(1) = sData(1) + fn_GetChr(msg4)
         Next
         For lp = 1 To Len(e.Message2)
-            sData(2) = sData(2) + fn_GetChr(Mid(e.Message2, lp, 1))
+            msg4 = Mid(e.Message2, lp, 2)
+            If fn_GetChr(msg4) <> msg4 Then lp = lp + 1 Else msg4 = Mid(e.Message2, lp, 1)
+            sData(2) = sData(2) + fn_GetChr(msg4)
         Next
         For lp = 1 To Len(e.Message3)
-            sData(3) = sData(3) + fn_GetChr(Mid(e.Message3, lp, 1))
+            msg4 = Mid(e.Message3, lp, 2)
+            If fn_GetChr(msg4) <> msg4 Then lp = lp + 1 Else msg4 = Mid(e.Message3, lp, 1)
+            sData(3) = sData(3) + fn_GetChr(msg4)
         Next
 
         iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, lpData, 1, sData(1))
@@ -705,8 +732,10 @@ E_Rtn:
             GoTo E_Rtn
         End If
 
-' Reached on success too, so the function handle is closed on every path out of PrintCard.
+' Reached on success too, so the function handle is closed on every path out of PrintCard. A
+' runtime error that jumped here is shown first.
 E_Rtn:
+        If Err.Number <> 0 Then MsgBox(Err.Number & ":" & Err.Description + vbCrLf + "[PrintCard]", MsgBoxStyle.Critical + vbOKOnly, "ｴﾗｰ")
 		On Error GoTo 0
 		If lFunction <> 0 And lhDev <> 0 Then
 			Call CRWCloseFunction(lhDev, lFunction)

@@ -108,7 +108,7 @@ Public Class WritePointCardFreeReservationEventArgs
             Return m_Unlimited
         End Get
         Set(ByVal value As Boolean)
-            m_Unlimited = False
+            m_Unlimited = value
         End Set
     End Property
 

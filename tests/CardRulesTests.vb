@@ -4,11 +4,17 @@ Public Class CardRulesTests
     Private Const Confirm As String = "ポイントカードを印字します。よろしいですか？"
     Private Shared ReadOnly Shift As String = ChrW(14)
 
-    Private Shared Sub Initialize(device As String, Optional dataBit As String = "8")
-        CardRWManager.Initialize(9600, "なし", dataBit, "0", device, "SN0001", "0")
-        CardRWManagerNoPoint.Initialize(9600, "なし", dataBit, "0", device, "SN0001", "0")
-        CardRWFreeReservationManager.Initialize(9600, "なし", dataBit, "0", device, "SN0001", "0")
+    ''' <summary>The reader is named by DEVICE (useDevice "0") or, as the same name, by SERIAL_NO.</summary>
+    Private Shared Sub Initialize(device As String, Optional dataBit As String = "8", Optional useDevice As String = "0")
+        CardRWManager.Initialize(9600, "なし", dataBit, "0", device, device, useDevice)
+        CardRWManagerNoPoint.Initialize(9600, "なし", dataBit, "0", device, device, useDevice)
+        CardRWFreeReservationManager.Initialize(9600, "なし", dataBit, "0", device, device, useDevice)
     End Sub
+
+    ''' <summary>Whether the stand-in reader is still open.</summary>
+    Private Shared Function ReaderLeftOpen() As Boolean
+        Return CardRWManager.CRWGetDeviceHandle(0) <> 0
+    End Function
 
     Private Shared Function Sample(job As String) As Object
         If job = "free" Then Return Patient(Of WritePointCardFreeReservationEventArgs)()
@@ -60,6 +66,39 @@ Public Class CardRulesTests
         Issue(job, Sample(job), DialogResult.Yes, DialogResult.Yes)
         Assert.Equal("1234567", Card.Stripe())
         Assert.DoesNotContain("前の印字", Card.Texts())
+    End Sub
+
+    <Theory, InlineData("point"), InlineData("pointNoPoint"), InlineData("nopoint"), InlineData("free")>
+    Public Sub SamePatientsCard_WithATenDigitID_IsRewrittenWithoutAsking(job As String)
+        Initialize("COM1")
+        Card.Insert("1234567890", Item(0, 0, "前の印字"))
+        Dim e As Object = Sample(job)
+        e.PatientID = 1234567890
+        Assert.Single(Issue(job, e, DialogResult.Yes))
+        Assert.Equal("1234567890", Card.Stripe())
+        Assert.DoesNotContain("前の印字", Card.Texts())
+    End Sub
+
+    <Theory, InlineData("point"), InlineData("pointNoPoint"), InlineData("nopoint"), InlineData("free")>
+    Public Sub EmptySlot_StopsAtTheRetryMessageAndClosesTheReader(job As String)
+        Initialize("COM1")
+        File.Delete(Card.Path)
+        Assert.Equal({"再度処理をしてください。"}, Issue(job, Sample(job), DialogResult.Yes, DialogResult.OK).Skip(1))
+        Assert.False(ReaderLeftOpen())
+    End Sub
+
+    <Theory, InlineData("point"), InlineData("pointNoPoint"), InlineData("nopoint"), InlineData("free")>
+    Public Sub ErrorWhilePrinting_IsShownAndNothingIsWritten(job As String)
+        Initialize("COM1")
+        File.WriteAllText(Card.Path, "")
+        Dim e As Object = Sample(job)
+        e.KanaName = Nothing
+        e.WriteKanaName = True
+        Dim texts As List(Of String) = Issue(job, e, DialogResult.Yes, DialogResult.OK)
+        Assert.Equal(2, texts.Count)
+        Assert.StartsWith("91:", texts(1))
+        Assert.Contains("[PrintCard", texts(1))
+        Assert.Equal("", File.ReadAllText(Card.Path))
     End Sub
 
     <Theory, InlineData("point"), InlineData("pointNoPoint"), InlineData("nopoint"), InlineData("free")>
@@ -118,16 +157,24 @@ Public Class CardRulesTests
         Initialize("COM9")
         Assert.Equal({"ポイントカードの接続が確認できません。"}, Connect(manager))
         File.WriteAllText(Card.Path, "")
-        Assert.Equal("ポイントカードのデバイスが不正か、設定を取得できません。", Issue(manager, Sample(manager), DialogResult.Yes, DialogResult.OK).Last())
+        For Each useDevice As String In {"0", "1"}
+            Initialize("SN0009", useDevice:=useDevice)
+            Assert.Equal({"ポイントカードの接続が確認できません。"}, Issue(manager, Sample(manager), DialogResult.Yes, DialogResult.OK).Skip(1))
+        Next
         Assert.Equal("", File.ReadAllText(Card.Path))
     End Sub
 
     <Theory, InlineData("point"), InlineData("nopoint"), InlineData("free")>
-    Public Sub DataBitThatIsNotANumber_GivesThePortSettingError(manager As String)
+    Public Sub DataBitThatIsNotANumber_GivesThePortSettingErrorAndClosesTheReader(manager As String)
         Initialize("COM1", "八")
-        Dim texts As List(Of String) = Connect(manager)
-        Assert.Single(texts)
-        Assert.StartsWith("13:", texts(0))
-        Assert.EndsWith("[ポート設定]", texts(0))
+        File.WriteAllText(Card.Path, "")
+        For Each run As Func(Of List(Of String)) In {Function() Connect(manager), Function() Issue(manager, Sample(manager), DialogResult.Yes, DialogResult.OK).Skip(1).ToList()}
+            Dim texts As List(Of String) = run()
+            Assert.Single(texts)
+            Assert.StartsWith("13:", texts(0))
+            Assert.EndsWith("[ポート設定]", texts(0))
+            Assert.False(ReaderLeftOpen())
+        Next
+        Assert.Equal("", File.ReadAllText(Card.Path))
     End Sub
 End Class
