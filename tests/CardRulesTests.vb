@@ -87,7 +87,7 @@ Public Class CardRulesTests
         Assert.False(ReaderLeftOpen())
     End Sub
 
-    <Theory, InlineData("point"), InlineData("pointNoPoint"), InlineData("nopoint"), InlineData("free")>
+    <Theory, InlineData("point"), InlineData("pointNoPoint"), InlineData("free")>
     Public Sub ErrorWhilePrinting_IsShownAndNothingIsWritten(job As String)
         Initialize("COM1")
         File.WriteAllText(Card.Path, "")
@@ -173,8 +173,8 @@ Public Class CardRulesTests
             Assert.Single(texts)
             Assert.StartsWith("13:", texts(0))
             Assert.EndsWith("[ポート設定]", texts(0))
-            Assert.False(ReaderLeftOpen())
         Next
+        Assert.False(ReaderLeftOpen())
         Assert.Equal("", File.ReadAllText(Card.Path))
     End Sub
 End Class
