@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Data.Odbc
-
 ''' <summary>
 ''' All state is Shared, so one device is driven at a time per process. Initialize must run before
 ''' PointCard_connect or WritePointCard, because both read the port settings and USEDEVICE from it.
@@ -227,9 +225,6 @@ Public Class CardRWFreeReservationManager
         Dim rc As Short
         Dim lRet As Integer
         Dim wFct As Integer
-
-        Dim ODBCAdapter As New OdbcDataAdapter
-        Dim ODBCTable As New DataTable
 
         lCount = 0
 
@@ -496,9 +491,6 @@ ESC:
         Dim lRet As Integer
         Dim lCount As Long
 
-        Dim ODBCAdapter As New OdbcDataAdapter
-        Dim ODBCTable As New DataTable
-
         On Error GoTo Err_Handle
 
         '現在日付がカードの開始日より前じゃないかチェック
@@ -655,9 +647,6 @@ Err_Handle:
         Dim lpBuffer As Integer
         Dim iLengh As Integer
 
-        Dim ODBCAdapter As New OdbcDataAdapter
-        Dim ODBCTable As New DataTable
-
         Dim bWarning As Boolean
         Dim DirPos As Integer
 
@@ -668,7 +657,6 @@ Err_Handle:
         Dim strKanaName As String
         Dim st As String
         Dim strMessage(3) As String
-        Dim strMemo As String = ""
         Dim strSama As Object
 
         Dim intI As Short

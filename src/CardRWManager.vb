@@ -1,4 +1,3 @@
-Imports System.Data.odbc
 Imports System.Text
 
 ''' <summary>
@@ -102,7 +101,6 @@ Public Class CardRWManager
     ''' that exception reaches the caller.
     ''' </summary>
     Public Shared Sub PointCard_connect(ByVal logList As Dictionary(Of String, String))
-        Dim ODP As New Odbc.OdbcDataAdapter, ODD As New DataTable
         Dim result As Short
 
         Dim lpszDevice As String
@@ -313,7 +311,6 @@ Check_Error:
         Dim hFunc As Integer
         Dim hFunc1 As Integer
         Dim iWinErr As Integer, result As Short
-        Dim ODP As New Odbc.OdbcDataAdapter, ODD As New DataTable
         Dim hFunction As String
         Dim count As Long = 0
         On Error GoTo Check_Error
@@ -439,7 +436,6 @@ Check_Error:
         Dim iWinErr As Integer
         Dim strSearchKey As String = ""
         Dim byteWork(4096) As Byte
-        Dim odp As New Odbc.OdbcDataAdapter, odd As New DataTable
         Dim wkOut2_2 As String
         Dim Str As String
         Dim pin As System.Runtime.InteropServices.GCHandle
@@ -997,7 +993,6 @@ Check_Error:
         Dim w3 As Integer = 0
         Dim W1 As String = ""
         Dim w2 As String = ""
-        Dim w4 As Short = 0
         Dim byteWork() As Byte
 
         W1 = sBuff '検索バッファにコピー
@@ -1049,7 +1044,6 @@ Check_Error:
         Dim hFunc As Integer
         Dim hFunc1 As Integer
         Dim iWinErr As Integer, result As Short
-        Dim ODP As New Odbc.OdbcDataAdapter, ODD As New DataTable
         Dim hFunction As String
         Dim count As Long = 0
         On Error GoTo Check_Error
@@ -1152,7 +1146,6 @@ Check_Error:
         Dim iWinErr As Integer
         Dim strSearchKey As String = ""
         Dim byteWork(4096) As Byte
-        Dim odp As New Odbc.OdbcDataAdapter, odd As New DataTable
         Dim wkOut2_2 As String
         Dim Str As String
         Dim pin As System.Runtime.InteropServices.GCHandle

@@ -1,7 +1,6 @@
 #Region "インポート"
 Imports System.Runtime.InteropServices
 Imports System.Text
-Imports System.Data.Odbc
 Imports System.Windows.Forms
 #End Region
 
@@ -87,8 +86,6 @@ Public Class CardRWManagerNoPoint
 		Dim lFunction As Integer
 		Dim lWinErr As Integer
 		Dim dwRet As Integer
-        Dim m_da As New OdbcDataAdapter
-        Dim m_ds As New DataTable
 
         '動作確認
 		lp = 0
@@ -299,8 +296,6 @@ E_Rtn:
 		Dim lFunction As Integer
 		Dim lWinErr As Integer
 		Dim dwRet As Integer
-        Dim m_da As New OdbcDataAdapter
-        Dim m_ds As New DataTable
         Dim lp As Long
 
         On Error GoTo E_Rtn
@@ -417,8 +412,6 @@ E_Rtn:
         Dim lpData As Integer
         Dim lpData4 As Integer
         Dim chrData(4096) As Byte
-        Dim m_da As New OdbcDataAdapter
-        Dim m_ds As New DataTable
 		Dim sData(3) As String
 		Dim lDataSize As Integer
 		Dim iSts As Integer
