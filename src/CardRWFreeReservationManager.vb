@@ -485,7 +485,7 @@ ESC:
     ''' <remarks></remarks>
     Public Shared Sub WritePointCard(ByVal sender As Object, ByVal e As WritePointCardFreeReservationEventArgs)
 
-        Dim lWinErr As New Integer
+        Dim lWinErr As Integer
         Dim wFct As Integer
         Dim rc As Short
         Dim lRet As Integer
@@ -580,7 +580,7 @@ ESC:
         'コマンド起動
 
         'カード待ち起動
-        If CType(コマンド_カード待ち(), Boolean) = False Then GoTo Device_Close
+        If コマンド_カード待ち() = False Then GoTo Device_Close
 
         '印字処理
         PrintCard(sender, e)
@@ -657,7 +657,7 @@ Err_Handle:
         Dim strKanaName As String
         Dim st As String
         Dim strMessage(3) As String
-        Dim strSama As Object
+        Dim strSama As String
 
         Dim intI As Short
 
@@ -666,7 +666,7 @@ Err_Handle:
 
         '磁気読み込み
         iSts = CRWReadMSData(lhDev, lWinErr, wFct, 10, 0)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         Dim encoding As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding
         ' bytData keeps its 4097 bytes, room for any track's data, and its address is what
@@ -679,7 +679,7 @@ Err_Handle:
 
         'MS書き込みバージョンでカルテチェック
         iSts = CRWGetMSData(lhDev, lWinErr, wFct, 10, iLengh, lpBuffer)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         'カルテ№と一致しているかチェック
         bRead = encoding.GetString(bytData, 0, iLengh)
@@ -747,17 +747,17 @@ Err_Handle:
 
         ' The ID goes to track 1 with its own length as the size argument.
         rc = CRWSetMSData(lhDev, lWinErr, wFct, 1, Len(e.PatientID.ToString), e.PatientID.ToString)  'カルテ№書き込み
-        If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(rc, lhDev, wFct, lWinErr) Then GoTo ESC
 
         rc = CRWWriteMSData(lhDev, lWinErr, wFct, 1)    'カルテ№書き込み
-        If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(rc, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' Verification runs after the write. Printing continues only when track 1 (lISO1) verified.
         rc = CRWMSDataVerify(lhDev, lWinErr, wFct, 5)        'MS書き込みデータ照合起動
-        If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(rc, lhDev, wFct, lWinErr) Then GoTo ESC
 
         rc = CRWMSResultVerify(lhDev, lWinErr, wFct, lISO1, lISO2, lISO3, lJIS2) 'MS書き込みデータ取得
-        If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(rc, lhDev, wFct, lWinErr) Then GoTo ESC
         If lISO1 <> 0 Then
             MsgBox("磁気データを書き込めません。再度処理をしてください。", MsgBoxStyle.Critical, "ｴﾗｰ")
             GoTo ESC
@@ -765,18 +765,18 @@ Err_Handle:
 
         'カードの上書きに備えて印字データを消去
         rc = CRWErasePrint(lhDev, lWinErr, wFct)
-        If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(rc, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' 印字バッファのクリア
         rc = CRWPrintBufferClear(lhDev, lWinErr, wFct)
-        If Not CType(Print_CRWResultFunction(rc, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(rc, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' カルテ№
         DirPos = 0
         ' Layout: labels at x 0, values at x 140 right-aligned in 10 characters. Most lines
         ' advance DirPos by 30. The name advances it by 60 and the dated lines by 35.
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "カルテNo")
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' Right-aligns by Shift_JIS bytes. For example, "12345" gives 15 bytes, and the last 10
         ' are "     12345". Space(10) alone is 10 bytes, so bytes.Length is always at least 10.
@@ -792,7 +792,7 @@ Err_Handle:
         End If
 
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, st)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         DirPos += 30
 
@@ -802,7 +802,7 @@ Err_Handle:
             ' Right here counts characters, not Shift_JIS bytes as the first number does.
             st = Right(Space(10) & e.MedicalNo2.Trim, 10)
             iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, st)
-            If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+            If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
             DirPos += 30
         End If
 
@@ -810,7 +810,7 @@ Err_Handle:
         If e.MedicalNo3 <> String.Empty Then
             st = Right(Space(10) & e.MedicalNo3.Trim, 10)
             iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, st)
-            If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+            If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
             DirPos += 30
         End If
 
@@ -818,7 +818,7 @@ Err_Handle:
         If e.WriteKanaName = True Then
 
             iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, strKanaName)
-            If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+            If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
             DirPos += 30
 
 
@@ -832,12 +832,12 @@ Err_Handle:
 
 
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, e.PatientName.Trim)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
         DirPos += 60
 
         ' 今回発行P
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "今回発行P")
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' Formats with thousands separators and a P suffix, padded to 10. For example, 12345
         ' becomes "   12,345P".
@@ -848,12 +848,12 @@ Err_Handle:
         End If
 
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, Hiduke.PadLeft(10))
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
         DirPos += 30
 
         ' 今回使用P
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "今回使用P")
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         If e.UsedPoint = 0 Then
             Hiduke = "0P"
@@ -861,24 +861,24 @@ Err_Handle:
             Hiduke = Format(e.UsedPoint, "#,###,##0") & "P"
         End If
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, Hiduke.PadLeft(10))
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         DirPos += 30
 
         ' 現在P
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "現在P")
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' A negative balance keeps its sign, for example "-1,234P".
         Hiduke = Format(e.PointBalance, "#,###,##0") & "P"
 
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, Hiduke.PadLeft(10))
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
         DirPos += 30
 
         ' 有効期限
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "有効期限  " & e.ExpireDate)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         DirPos += 35
 
@@ -886,13 +886,13 @@ Err_Handle:
         If e.WriteDeposit = True Then
 
             iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "前受金残")
-            If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+            If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
             ' Padded to 11 at x 115, including 円. For example, 50000 becomes "50,000円", which is 7
             ' characters, so 4 spaces are added in front.
             Hanmoto = Format(e.Deposit, "#,###,##0") & "円"
             iSts = CRWPrintData(lhDev, lWinErr, wFct, 115, DirPos, 1, Hanmoto.PadLeft(11))
-            If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+            If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
             DirPos += 30
         End If
@@ -903,7 +903,7 @@ Err_Handle:
         Else
             iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, "来院日　")
         End If
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         DirPos += 35
         ' 次回検診時期
@@ -918,14 +918,14 @@ Err_Handle:
 
         End If
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, e.NextVisitTitle & "  " & Hiduke)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
 
         DirPos += 35
 
         ' メッセージ
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 40, DirPos, 1, st)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         DirPos += 35
 
@@ -955,7 +955,7 @@ Err_Handle:
         Next intI
 
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 10, DirPos, 1, strMessage(1))
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
         DirPos += 30
 
         ' The extra message lines depend on the optional lines above. Nothing more prints when
@@ -966,13 +966,13 @@ Err_Handle:
 
             If Not (e.WriteDeposit = True AndAlso e.WriteKanaName = True) Then
                 iSts = CRWPrintData(lhDev, lWinErr, wFct, 10, DirPos, 1, strMessage(2))
-                If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+                If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
                 DirPos += 30
             End If
 
             If Not (e.WriteDeposit = True OrElse e.WriteKanaName = True) Then
                 iSts = CRWPrintData(lhDev, lWinErr, wFct, 10, DirPos, 1, strMessage(3))
-                If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+                If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
                 DirPos += 30
             End If
 
@@ -980,7 +980,7 @@ Err_Handle:
 
         '印字実行
         iSts = CRWPrint(lhDev, lWinErr, wFct, 7)
-        If Not CType(Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr), Boolean) Then GoTo ESC
+        If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
 
 ' Reached on success as well as on failure. A runtime error that jumped here is shown first. The

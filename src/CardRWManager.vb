@@ -599,7 +599,7 @@ notPrinted:
             If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, wkName), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "wkKanaName") : GoTo Check_Error
             rowPosition += 30
         End If
-        Dim wkAoSum
+        Dim wkAoSum As String
         ' The honorific carries its own "0 0" escape prefix, separate from the prefix set before
         ' the name.
         wkAoSum = ChrW(&H1B) & "e" & 0 & 0 & "様"
@@ -1268,7 +1268,7 @@ notPrinted:
             If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, wkName), lhDev, hFunc, iWinErr) Then GoTo Check_Error
             rowPosition += 30
         End If
-        Dim wkAoSum
+        Dim wkAoSum As String
         ' Unlike PrintCard, a full-width space comes before 様 here.
         wkAoSum = ChrW(&H1B) & "e" & 0 & 0 & "　様"
         e.PatientName = Space(0) & e.PatientName & wkAoSum

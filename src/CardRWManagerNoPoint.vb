@@ -619,7 +619,7 @@ E_Rtn:
 
 
         ' "様" carries its own Chr(27) & "e00" prefix and is appended after the name.
-        Dim tmpName As Object = Chr(27) & "e" & 0 & 0 & "様"
+        Dim tmpName As String = Chr(27) & "e" & 0 & 0 & "様"
         e.PatientName = Space(0) & e.PatientName & tmpName
         iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, e.PatientName.Trim())
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
@@ -992,7 +992,7 @@ E_Rtn:
             ElseIf Asc(Mid(tmpBuff, i, 1)) >= -32160 And Asc(Mid(tmpBuff, i, 1)) <= -32135 Then
             ElseIf Asc(Mid(tmpBuff, i, 1)) >= -32440 And Asc(Mid(tmpBuff, i, 1)) <= -32364 Then
             ElseIf Asc(Mid(tmpBuff, i, 1)) = -31850 Then
-            ElseIf Encoding.GetEncoding("Shift_JIS").GetByteCount(CStr(Chr(Asc_code))) = 2 Then
+            ElseIf Encoding.GetEncoding("Shift_JIS").GetByteCount(Chr(Asc_code)) = 2 Then
                 Bytedata = Encoding.GetEncoding("Shift_JIS").GetBytes(Moji)
                 ' Lead and trail bytes are compared as unsigned values from 0 to 255.
                 If Bytedata(0) >= 136 And Bytedata(0) < 152 Then
