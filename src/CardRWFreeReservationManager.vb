@@ -380,7 +380,6 @@ Public Class CardRWFreeReservationManager
     '------------------------------------------------------------------------------   
     Private Shared Function ポート設定() As Boolean
         Dim Dcb As CRW_DCB
-        Dim BaudRate As Integer
         Dim Parity As Byte
         Dim ByteSize As Byte
         Dim StopBits As Byte
@@ -397,8 +396,6 @@ Public Class CardRWFreeReservationManager
             MsgBox("ポイントカードのデバイスが不正か、設定を取得できません。", MsgBoxStyle.Critical, "ｴﾗｰ")
             Exit Function
         End If
-
-        BaudRate = BAUDLATE
 
         ' Any text other than these three leaves Parity at 0.
         Select Case PARTY
@@ -417,7 +414,7 @@ Public Class CardRWFreeReservationManager
 
         StopBits = STOPBIT
 
-        Dcb.BaudRate = BaudRate     'ボーレート
+        Dcb.BaudRate = BAUDLATE     'ボーレート
         Dcb.Parity = Parity         'パリティ ( 0 : なし, 1 : 奇数, 2 : 偶数 )
         Dcb.BYTESIZE = ByteSize     '１文字のデータビット数 ( 7 : 7bit, 8 : 8bit )
         Dcb.StopBits = StopBits     'ストップビットの長さ ( 0 : 1bit, 1 : 1.5bit, 2 : 2bit )
@@ -674,8 +671,7 @@ Err_Handle:
 
         ' Pinned so the array cannot move while the DLL writes to the address taken from it. ESC frees it.
         Dim handle As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(bytData, System.Runtime.InteropServices.GCHandleType.Pinned)
-        Dim addrOfObj As System.IntPtr = handle.AddrOfPinnedObject()
-        lpBuffer = addrOfObj.ToInt32()
+        lpBuffer = handle.AddrOfPinnedObject().ToInt32()
 
         'MS書き込みバージョンでカルテチェック
         iSts = CRWGetMSData(lhDev, lWinErr, wFct, 10, iLengh, lpBuffer)
@@ -733,10 +729,10 @@ Err_Handle:
             e.PatientName = Mid(e.PatientName, 1, 10)
             ' Names over 10 characters are cut to 10 and get an ESC "e10" prefix; shorter ones get
             ' ESC "e20". For example, 山田太郎 becomes ESC "e20山田太郎".
-            e.PatientName = ChrW(27) & "e" & 1 & 0 & e.PatientName
+            e.PatientName = ChrW(27) & "e10" & e.PatientName
             bWarning = True
         Else
-            e.PatientName = ChrW(27) & "e" & 2 & 0 & e.PatientName
+            e.PatientName = ChrW(27) & "e20" & e.PatientName
         End If
 
         ' Answering No here jumps to ESC before the stripe is written. The card then keeps its old
@@ -785,9 +781,7 @@ Err_Handle:
         Dim encode As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_JIS")
         Dim bytes() As Byte = encode.GetBytes(st)
 
-        If bytes.Length < 10 Then
-            st = st
-        Else
+        If bytes.Length >= 10 Then
             st = encode.GetString(bytes, (bytes.Length - 10), 10)
         End If
 
@@ -825,10 +819,10 @@ Err_Handle:
         End If
 
         '患者名の挿入
-        strSama = ChrW(27) & "e" & 0 & 0 & "様"
+        strSama = ChrW(27) & "e00様"
         ' Appends ESC "e00" and 様 after the name. For example, ESC "e20山田太郎" becomes ESC "e20山田太郎"
-        ' + ESC "e00様". Space(0) adds nothing.
-        e.PatientName = Space(0) & e.PatientName & strSama
+        ' + ESC "e00様".
+        e.PatientName = e.PatientName & strSama
 
 
         iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, e.PatientName.Trim)

@@ -221,7 +221,6 @@ Public Class CardRWManager
         Dim BytParity As Byte
         Dim BytData As Byte
         Dim BytStopBits As Byte
-        Dim IntBaundRate As Integer
         Dim CRW_COM As CRW_DCB
 
         On Error GoTo Check_Error
@@ -232,8 +231,6 @@ Public Class CardRWManager
             MsgBox("ポイントカードのデバイスが不正か、設定を取得できません。", vbCritical, "ｴﾗｰ")
             Exit Function
         End If
-
-        IntBaundRate = BAUDLATE
 
         ' Maps the configured text to the DCB parity code: なし 0, 奇数 1, 偶数 2. Any other text leaves
         ' BytParity at 0.
@@ -254,7 +251,7 @@ Public Class CardRWManager
         BytStopBits = STOPBIT
 
 
-        CRW_COM.BaudRate = IntBaundRate       'ボーレート
+        CRW_COM.BaudRate = BAUDLATE           'ボーレート
         CRW_COM.Parity = BytParity            'パリティ
         CRW_COM.BYTESIZE = BytData            'データビット
         CRW_COM.StopBits = BytStopBits        'ストップビット
@@ -430,7 +427,6 @@ Check_Error:
     ''' </summary>
     Private Shared Sub PrintCard(ByVal sender As Object, ByVal e As WritePointCardEventArgs, ByVal cardPrintStartPosition As Integer, ByVal isJalterel As Boolean, ByVal logList As Dictionary(Of String, String))
 
-        Dim iRet As Integer
         Dim hFunc As Integer, lpbData As Integer
         Dim DataSize As Integer
         Dim iWinErr As Integer
@@ -459,17 +455,14 @@ Check_Error:
         'リードMS
         If Not Print_CRWResultFunction(CRWReadMSData(lhDev, iWinErr, hFunc, 10, 0), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "Print_CRWResultFunction") : GoTo Check_Error
         'GetMSData
-        Dim objBase64 As Byte()
         Dim asciiEnc As New System.Text.ASCIIEncoding()
-        objBase64 = byteWork
         ' Pinned so the garbage collector cannot move the array while the DLL writes stripe data
         ' into it. It is freed in the Check_Error block on every way out.
-        pin = System.Runtime.InteropServices.GCHandle.Alloc(objBase64, System.Runtime.InteropServices.GCHandleType.Pinned)
-        Dim ptrValue As System.IntPtr = pin.AddrOfPinnedObject()
+        pin = System.Runtime.InteropServices.GCHandle.Alloc(byteWork, System.Runtime.InteropServices.GCHandleType.Pinned)
         ' The DLL gets the buffer address as a 32-bit Integer, and the @n-decorated stdcall entry
         ' names are x86 names, so this needs a 32-bit process. In a 64-bit process ToInt32 throws
         ' OverflowException for any address above Int32.MaxValue.
-        lpbData = ptrValue.ToInt32()
+        lpbData = pin.AddrOfPinnedObject().ToInt32()
 
         ' Arguments are evaluated left to right. The DLL call runs first, so the hFunc passed for
         ' polling already holds the function handle that call just returned.
@@ -477,7 +470,7 @@ Check_Error:
         ' DataSize is clamped to 0..4097 (byteWork has 4097 elements) before decoding, so a
         ' negative or oversized length from the device cannot throw. A blank stripe gives "", and
         ' the card is then treated as never issued.
-        Dim strCardPatientNo As String = asciiEnc.GetString(objBase64, 0, Math.Max(0, Math.Min(DataSize, objBase64.Length)))
+        Dim strCardPatientNo As String = asciiEnc.GetString(byteWork, 0, Math.Max(0, Math.Min(DataSize, byteWork.Length)))
 #Region "カード番号の確認"
         logList.Add("CardPatientNo", strCardPatientNo)
         logList.Add("PatientID", e.PatientID.ToString)
@@ -526,15 +519,15 @@ notPrinted:
         End If
 
         e.PatientName = StrConv(e.PatientName, vbWide).Trim.Replace("　", " ")
-        ' Names over 10 characters are cut to 10 and get the "1 0" escape prefix; shorter names
-        ' get "2 0". The prefix is added after the length check, so it does not count toward the
+        ' Names over 10 characters are cut to 10 and get the "e10" escape prefix; shorter names
+        ' get "e20". The prefix is added after the length check, so it does not count toward the
         ' 10.
         If Len(e.PatientName.Trim) > 10 Then
             e.PatientName = Mid(e.PatientName, 1, 10)
-            e.PatientName = ChrW(&H1B) & "e" & 1 & 0 & e.PatientName
+            e.PatientName = ChrW(&H1B) & "e10" & e.PatientName
             bLong = True
         Else
-            e.PatientName = ChrW(&H1B) & "e" & 2 & 0 & e.PatientName
+            e.PatientName = ChrW(&H1B) & "e20" & e.PatientName
         End If
 
         ' bLong covers both a cut kana name and a cut patient name. Declining here skips the
@@ -571,8 +564,6 @@ notPrinted:
         Dim bytesSearchKey As Byte() = enc.GetBytes(strSearchKey)
         If bytesSearchKey.Length >= 10 Then 'check against overflow
             strSearchKey = enc.GetString(bytesSearchKey, bytesSearchKey.Length - 10, 10)
-        Else
-            strSearchKey = strSearchKey
         End If
         logList.Add("Medical_no", strSearchKey)
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "Medical_no") : GoTo Check_Error
@@ -600,10 +591,10 @@ notPrinted:
             rowPosition += 30
         End If
         Dim wkAoSum As String
-        ' The honorific carries its own "0 0" escape prefix, separate from the prefix set before
+        ' The honorific carries its own "e00" escape prefix, separate from the prefix set before
         ' the name.
-        wkAoSum = ChrW(&H1B) & "e" & 0 & 0 & "様"
-        e.PatientName = Space(0) & e.PatientName & wkAoSum
+        wkAoSum = ChrW(&H1B) & "e00様"
+        e.PatientName = e.PatientName & wkAoSum
         logList.Add("PatientName", e.PatientName.Trim)
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, e.PatientName.Trim), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "PatientName") : GoTo Check_Error
         rowPosition += 60
@@ -661,9 +652,8 @@ notPrinted:
         ' There is no zero branch here, but the format's final 0 still prints a zero balance as
         ' "0" followed by the unit.
         Dim Point2 As String = Format(e.PointBalance, "#,###,##0") & ptinonamejin
-        iRet = CRWPrintData(lhDev, iWinErr, hFunc, cellvalue, rowPosition, 1, Point2.PadLeft(10))
         logList.Add("TotalPoint", Point2.PadLeft(10))
-        If Not Print_CRWResultFunction(iRet, lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "TotalPoint") : GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, cellvalue, rowPosition, 1, Point2.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "TotalPoint") : GoTo Check_Error
         rowPosition += 30
 
         Str = "有効期限  " & e.ExpireDate
@@ -1168,16 +1158,13 @@ Check_Error:
         If Not Print_CRWResultFunction(CRWReadMSData(lhDev, iWinErr, hFunc, 10, 0), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
         'GetMSData
-        Dim objBase64 As Byte()
         Dim asciiEnc As New System.Text.ASCIIEncoding()
-        objBase64 = byteWork
-        pin = System.Runtime.InteropServices.GCHandle.Alloc(objBase64, System.Runtime.InteropServices.GCHandleType.Pinned)
-        Dim ptrValue As System.IntPtr = pin.AddrOfPinnedObject()
-        lpbData = ptrValue.ToInt32()
+        pin = System.Runtime.InteropServices.GCHandle.Alloc(byteWork, System.Runtime.InteropServices.GCHandleType.Pinned)
+        lpbData = pin.AddrOfPinnedObject().ToInt32()
 
         If Not Print_CRWResultFunction(CRWGetMSData(lhDev, iWinErr, hFunc, 10, DataSize, lpbData), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
-        Dim strCardPatientNo As String = asciiEnc.GetString(objBase64, 0, Math.Max(0, Math.Min(DataSize, objBase64.Length)))
+        Dim strCardPatientNo As String = asciiEnc.GetString(byteWork, 0, Math.Max(0, Math.Min(DataSize, byteWork.Length)))
 #Region "カード番号の確認"
         If strCardPatientNo <> "" Then
             If strCardPatientNo <> e.PatientID.ToString Then
@@ -1215,10 +1202,10 @@ notPrinted:
         e.PatientName = StrConv(e.PatientName, vbWide).Trim.Replace("　", " ")
         If Len(e.PatientName.Trim) > 10 Then
             e.PatientName = Mid(e.PatientName, 1, 10)
-            e.PatientName = ChrW(&H1B) & "e" & 1 & 0 & e.PatientName
+            e.PatientName = ChrW(&H1B) & "e10" & e.PatientName
             bLong = True
         Else
-            e.PatientName = ChrW(&H1B) & "e" & 2 & 0 & e.PatientName
+            e.PatientName = ChrW(&H1B) & "e20" & e.PatientName
         End If
 
         If bLong Then
@@ -1249,8 +1236,6 @@ notPrinted:
         Dim bytesSearchKey As Byte() = enc.GetBytes(strSearchKey)
         If bytesSearchKey.Length >= 10 Then 'check against overflow
             strSearchKey = enc.GetString(bytesSearchKey, bytesSearchKey.Length - 10, 10)
-        Else
-            strSearchKey = strSearchKey
         End If
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 30
@@ -1270,8 +1255,8 @@ notPrinted:
         End If
         Dim wkAoSum As String
         ' Unlike PrintCard, a full-width space comes before 様 here.
-        wkAoSum = ChrW(&H1B) & "e" & 0 & 0 & "　様"
-        e.PatientName = Space(0) & e.PatientName & wkAoSum
+        wkAoSum = ChrW(&H1B) & "e00　様"
+        e.PatientName = e.PatientName & wkAoSum
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, e.PatientName.Trim), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 60
 

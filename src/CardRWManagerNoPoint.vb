@@ -187,10 +187,8 @@ Public Class CardRWManagerNoPoint
     Private Shared Function ポート設定() As Boolean
 		Dim Parity As Byte
 		Dim DCB As CRW_DCB
-		Dim dwLg As Integer
 		Dim ByteSize As Byte
 		Dim StopBits As Byte
-		Dim wBuf As String
 
         ポート設定 = False
 
@@ -202,13 +200,9 @@ Public Class CardRWManagerNoPoint
 			Exit Function
 		End If
 
-        dwLg = BAUDLATE
-
-        wBuf = PARTY
-
         ' Any other PARTY text leaves Parity at 0, no parity. The codes follow the DCB order
         ' NONE=0, ODD=1, EVEN=2.
-        Select Case wBuf
+        Select Case PARTY
 
             Case "なし"
                 Parity = 0
@@ -225,7 +219,7 @@ Public Class CardRWManagerNoPoint
         'ストップビット
         StopBits = CByte(STOPBIT)
 
-        DCB.BaudRate = dwLg
+        DCB.BaudRate = BAUDLATE
         DCB.Parity = Parity
         DCB.BYTESIZE = ByteSize
         ' STOPBIT is the DCB code, not a bit count, so "1" means 1.5 stop bits. Non-numeric
@@ -421,7 +415,6 @@ E_Rtn:
 		Dim flag_kanji As Boolean
 		Dim tmp_kanaName As String
 		Dim tmpKanji As String
-		Dim path As String
 		Dim param As Integer
 		Dim dwprogress As Integer
 		Dim lFunction As Integer
@@ -443,8 +436,7 @@ E_Rtn:
         ' freed straight after the call, so the address must not be used again. The address
         ' travels as a 32-bit Integer to match the declaration.
         Dim gch As GCHandle = GCHandle.Alloc(chrData, GCHandleType.Pinned)
-        Dim ptr As System.IntPtr = gch.AddrOfPinnedObject
-        Dim intAddr As Integer = ptr.ToInt32
+        Dim intAddr As Integer = gch.AddrOfPinnedObject.ToInt32
 
         iSts = CRWGetMSData(lhDev, dwprogress, lFunction, 10, lDataSize, intAddr)
         gch.Free()
@@ -509,13 +501,13 @@ E_Rtn:
         e.PatientName = StrConv(e.PatientName, VbStrConv.Wide).Trim.Replace("　", " ")
         If Len(e.PatientName.Trim()) > 10 Then
             e.PatientName = Mid(e.PatientName, 1, 10)
-            ' The 1 and 0 join as text, so the prefix sent is Chr(27) & "e10". Names of 10
-            ' characters or fewer get "e20". Truncation to 10 characters happens before the prefix
-            ' is added, so the prefix is never cut.
-            e.PatientName = Chr(27) & "e" & 1 & 0 & e.PatientName
+            ' Longer names get the prefix Chr(27) & "e10", names of 10 characters or fewer "e20".
+            ' Truncation to 10 characters happens before the prefix is added, so the prefix is
+            ' never cut.
+            e.PatientName = Chr(27) & "e10" & e.PatientName
             flag_kanji = True
         Else
-            e.PatientName = Chr(27) & "e" & 2 & 0 & e.PatientName
+            e.PatientName = Chr(27) & "e20" & e.PatientName
         End If
 
         '漢字（フリガナ）が10文字を超える場合はメッセージ
@@ -563,9 +555,8 @@ E_Rtn:
         ' date follows at 180, the next-visit title at 215, the next date and time at 250, and
         ' Message1 at 285.
         lpData = 0
-        path = "カルテNo"
         'カルテNoが右寄せ表示になっている
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, path)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, "カルテNo")
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
@@ -574,9 +565,7 @@ E_Rtn:
         msg4 = Space(10) + e.MedicalNo.Trim()
         Dim enc As Encoding = Encoding.GetEncoding("Shift_JIS")
         Dim src As Byte() = enc.GetBytes(msg4)
-        If src.Length < 10 Then
-            msg4 = msg4
-        Else
+        If src.Length >= 10 Then
             msg4 = enc.GetString(src, src.Length - 10, 10)
         End If
 
@@ -619,8 +608,8 @@ E_Rtn:
 
 
         ' "様" carries its own Chr(27) & "e00" prefix and is appended after the name.
-        Dim tmpName As String = Chr(27) & "e" & 0 & 0 & "様"
-        e.PatientName = Space(0) & e.PatientName & tmpName
+        Dim tmpName As String = Chr(27) & "e00様"
+        e.PatientName = e.PatientName & tmpName
         iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, e.PatientName.Trim())
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
@@ -642,7 +631,6 @@ E_Rtn:
         End If
         lpData = lpData + 35
 
-        Dim tmpNextVisitTitle As String = e.NextVisitTitle
         Dim strNextDate As String
         Dim strNextTime As String
         ' With no next visit the title is still printed and both fields get empty strings, so the
@@ -655,7 +643,7 @@ E_Rtn:
             strNextTime = String.Empty
         End If
 
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, tmpNextVisitTitle)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, e.NextVisitTitle)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
