@@ -308,7 +308,7 @@ Check_Error:
         Dim hFunc As Integer
         Dim hFunc1 As Integer
         Dim iWinErr As Integer, result As Short
-        Dim hFunction As String
+        Dim lpszDevice As String
         Dim count As Long = 0
         On Error GoTo Check_Error
         ' Issuing is blocked only before the start date. On the start date itself it is allowed,
@@ -322,9 +322,9 @@ Check_Error:
 
         logList.Add("USEDEVICE", USEDEVICE)
         If USEDEVICE = "0" Then
-            hFunction = DEVICE
-            logList.Add("DEVICE", hFunction)
-            If CRWOpenDevice(hFunction) <> -1 Then
+            lpszDevice = DEVICE
+            logList.Add("DEVICE", lpszDevice)
+            If CRWOpenDevice(lpszDevice) <> -1 Then
                 If CRWGetDeviceHandle(lhDev) = 0 Then
 
                 Else
@@ -337,9 +337,9 @@ Check_Error:
                 Exit Sub
             End If
         Else
-            hFunction = SERIAL_NO
-            logList.Add("SERIAL_NO", hFunction)
-            If CRWOpenDevice(hFunction) <> -1 Then
+            lpszDevice = SERIAL_NO
+            logList.Add("SERIAL_NO", lpszDevice)
+            If CRWOpenDevice(lpszDevice) <> -1 Then
                 If CRWGetDeviceHandle(lhDev) = 0 Then
 
                 Else
@@ -430,9 +430,9 @@ Check_Error:
         Dim hFunc As Integer, lpbData As Integer
         Dim DataSize As Integer
         Dim iWinErr As Integer
-        Dim strSearchKey As String = ""
+        Dim strMedicalNo As String = ""
         Dim byteWork(4096) As Byte
-        Dim wkOut2_2 As String
+        Dim wkWideName As String
         Dim Str As String
         Dim pin As System.Runtime.InteropServices.GCHandle
         Dim enc As System.Text.Encoding
@@ -446,7 +446,7 @@ Check_Error:
         Dim strMessage(3) As String
         Dim wkName As String = ""
         Dim bLong As Boolean
-        Dim cellvalue As Integer
+        Dim valuePosX As Integer
         Dim Temp As String
 
         ' Errors raised here also end at Check_Error, so the pinned buffer and function handle are
@@ -504,11 +504,11 @@ notPrinted:
             End If
         End If
 
-        wkOut2_2 = StrConv(e.PatientName, vbWide).Trim.Replace("　", " ")
+        wkWideName = StrConv(e.PatientName, vbWide).Trim.Replace("　", " ")
         ' A name with any character that SearchedChar counts, or one that widens to contain "？",
         ' is replaced by the kana name passed through fn_GetChr. The separate kana line is then
         ' blanked and bLong cleared, since the kana now forms the name row.
-        If SearchedChar(e.PatientName.Trim) <> 0 Or wkOut2_2.Contains("？") Then
+        If SearchedChar(e.PatientName.Trim) <> 0 Or wkWideName.Contains("？") Then
             e.PatientName = String.Empty
             strTxt = StrConv(e.KanaName, vbWide)
             For j = 1 To Len(strTxt)
@@ -558,15 +558,15 @@ notPrinted:
 
         ' Right-aligns the medical number in a 10-byte Shift_JIS field. Example: "12345" becomes 5
         ' spaces plus "12345". A number longer than 10 bytes keeps only its last 10 bytes.
-        strSearchKey = Space(10)
-        strSearchKey &= e.MedicalNo.Trim()
+        strMedicalNo = Space(10)
+        strMedicalNo &= e.MedicalNo.Trim()
         enc = System.Text.Encoding.GetEncoding("Shift_JIS")
-        Dim bytesSearchKey As Byte() = enc.GetBytes(strSearchKey)
-        If bytesSearchKey.Length >= 10 Then 'check against overflow
-            strSearchKey = enc.GetString(bytesSearchKey, bytesSearchKey.Length - 10, 10)
+        Dim bytesMedicalNo As Byte() = enc.GetBytes(strMedicalNo)
+        If bytesMedicalNo.Length >= 10 Then 'check against overflow
+            strMedicalNo = enc.GetString(bytesMedicalNo, bytesMedicalNo.Length - 10, 10)
         End If
-        logList.Add("Medical_no", strSearchKey)
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "Medical_no") : GoTo Check_Error
+        logList.Add("Medical_no", strMedicalNo)
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strMedicalNo), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "Medical_no") : GoTo Check_Error
         ' Each printed row advances 30 units. The name row advances 60, and the expiry, visit and
         ' next-visit rows advance 35. Example: starting at 20 with one medical number, the kana
         ' row (when written) is at 50.
@@ -574,15 +574,15 @@ notPrinted:
         If e.MedicalNo2 <> String.Empty Then
             ' The same right alignment, counted in characters rather than bytes. Example: "A-77"
             ' becomes 6 spaces plus "A-77", and "ABCDEFGHIJKL" becomes "CDEFGHIJKL".
-            strSearchKey = Mid(Space(10) & e.MedicalNo2.Trim, Len(Space(10) & e.MedicalNo2.Trim) - 10 + 1, 10)
-            logList.Add("MedicalNo2", strSearchKey)
-            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "MedicalNo2") : GoTo Check_Error
+            strMedicalNo = Mid(Space(10) & e.MedicalNo2.Trim, Len(Space(10) & e.MedicalNo2.Trim) - 10 + 1, 10)
+            logList.Add("MedicalNo2", strMedicalNo)
+            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strMedicalNo), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "MedicalNo2") : GoTo Check_Error
             rowPosition += 30
         End If
         If e.MedicalNo3 <> String.Empty Then
-            strSearchKey = Mid(Space(10) & e.MedicalNo3.Trim, Len(Space(10) & e.MedicalNo3.Trim) - 10 + 1, 10)
-            logList.Add("MedicalNo3", strSearchKey)
-            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "MedicalNo3") : GoTo Check_Error
+            strMedicalNo = Mid(Space(10) & e.MedicalNo3.Trim, Len(Space(10) & e.MedicalNo3.Trim) - 10 + 1, 10)
+            logList.Add("MedicalNo3", strMedicalNo)
+            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strMedicalNo), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "MedicalNo3") : GoTo Check_Error
             rowPosition += 30
         End If
         If e.WriteKanaName Then
@@ -590,11 +590,11 @@ notPrinted:
             If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, wkName), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "wkKanaName") : GoTo Check_Error
             rowPosition += 30
         End If
-        Dim wkAoSum As String
+        Dim wkSama As String
         ' The honorific carries its own "e00" escape prefix, separate from the prefix set before
         ' the name.
-        wkAoSum = ChrW(&H1B) & "e00様"
-        e.PatientName = e.PatientName & wkAoSum
+        wkSama = ChrW(&H1B) & "e00様"
+        e.PatientName = e.PatientName & wkSama
         logList.Add("PatientName", e.PatientName.Trim)
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, e.PatientName.Trim), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "PatientName") : GoTo Check_Error
         rowPosition += 60
@@ -606,26 +606,26 @@ notPrinted:
             Str = "発行"
         End If
 
-        Dim ptinonamejin = "P"
+        Dim pointUnit = "P"
         If isJalterel Then
-            ptinonamejin = "マイル"
+            pointUnit = "マイル"
         End If
 
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, Str), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If e.AddingPoint = 0 Then
-            Temp = "0" & ptinonamejin
+            Temp = "0" & pointUnit
         Else
             ' Example: 1234567 becomes "1,234,567P", exactly 10 characters. PadLeft(10)
             ' right-aligns shorter values, so 1200 becomes 4 spaces plus "1,200P". Longer values
             ' are not cut.
-            Temp = Format(e.AddingPoint, "#,###,##0") & ptinonamejin
+            Temp = Format(e.AddingPoint, "#,###,##0") & pointUnit
         End If
-        cellvalue = 140
+        valuePosX = 140
         If isJalterel Then
-            cellvalue = 100
+            valuePosX = 100
         End If
         logList.Add("AddingPoint", Temp.PadLeft(10))
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, cellvalue, rowPosition, 1, Temp.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "AddingPoint") : GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, valuePosX, rowPosition, 1, Temp.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "AddingPoint") : GoTo Check_Error
         rowPosition += 30
 
         Str = "今回使用P"
@@ -635,12 +635,12 @@ notPrinted:
 
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, Str), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If e.UsedPoint = 0 Then
-            Temp = "0" & ptinonamejin
+            Temp = "0" & pointUnit
         Else
-            Temp = Format(e.UsedPoint, "#,###,##0") & ptinonamejin
+            Temp = Format(e.UsedPoint, "#,###,##0") & pointUnit
         End If
         logList.Add("UsedPoint", Temp.PadLeft(10))
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, cellvalue, rowPosition, 1, Temp.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "UsedPoint") : GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, valuePosX, rowPosition, 1, Temp.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "UsedPoint") : GoTo Check_Error
         rowPosition += 30
 
         Str = "現在P"
@@ -651,9 +651,9 @@ notPrinted:
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, Str), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         ' There is no zero branch here, but the format's final 0 still prints a zero balance as
         ' "0" followed by the unit.
-        Dim Point2 As String = Format(e.PointBalance, "#,###,##0") & ptinonamejin
-        logList.Add("TotalPoint", Point2.PadLeft(10))
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, cellvalue, rowPosition, 1, Point2.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "TotalPoint") : GoTo Check_Error
+        Dim wkBalance As String = Format(e.PointBalance, "#,###,##0") & pointUnit
+        logList.Add("TotalPoint", wkBalance.PadLeft(10))
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, valuePosX, rowPosition, 1, wkBalance.PadLeft(10)), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "TotalPoint") : GoTo Check_Error
         rowPosition += 30
 
         Str = "有効期限  " & e.ExpireDate
@@ -671,27 +671,27 @@ notPrinted:
             rowPosition += 30
         End If
 
-        Dim context As String
+        Dim wkVisitedDate As String
         ' For a Date, Nothing is Date.MinValue. That value means no visit, and only the label is
         ' printed.
         If e.VisitedDate <> Nothing Then
             ' "/" in a custom date format is the culture's date separator, so the output follows
             ' the current culture.
-            context = "来院日　  " & Format(e.VisitedDate, "yyyy/MM/dd")
+            wkVisitedDate = "来院日　  " & Format(e.VisitedDate, "yyyy/MM/dd")
         Else
-            context = "来院日　"
+            wkVisitedDate = "来院日　"
         End If
-        logList.Add("VisitedDate", context)
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, context), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "VisitedDate") : GoTo Check_Error
+        logList.Add("VisitedDate", wkVisitedDate)
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, wkVisitedDate), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "VisitedDate") : GoTo Check_Error
         rowPosition += 35
 
-        Dim wkNextDt1, wkNextTime As String
+        Dim wkNextDate, wkNextTime As String
         ' A NextVisitDate of Date.MinValue prints the title with empty date and time fields.
         If e.NextVisitDate <> Nothing Then
-            wkNextDt1 = e.NextVisitDate.Date.ToString("yyyy/MM/dd")
+            wkNextDate = e.NextVisitDate.Date.ToString("yyyy/MM/dd")
             wkNextTime = e.NextVisitDate.ToString("HH:mm")
         Else
-            wkNextDt1 = String.Empty
+            wkNextDate = String.Empty
             wkNextTime = String.Empty
         End If
 
@@ -705,8 +705,8 @@ notPrinted:
         rowPosition += 35
 
 
-        logList.Add("NextVisitDate", wkNextDt1)
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 40, rowPosition, 1, wkNextDt1), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "NextVisitDate") : GoTo Check_Error
+        logList.Add("NextVisitDate", wkNextDate)
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 40, rowPosition, 1, wkNextDate), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "NextVisitDate") : GoTo Check_Error
         logList.Add("NextVisitTime", wkNextTime)
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 210, rowPosition, 1, wkNextTime), lhDev, hFunc, iWinErr) Then logList.Add(EXITSUB, "NextVisitTime") : GoTo Check_Error
         rowPosition += 35
@@ -978,36 +978,36 @@ Check_Error:
     ''' returns 0, and sBuff is not modified even though it is ByRef.
     ''' </summary>
     Public Shared Function SearchedChar(ByRef sBuff As String) As Short
-        Dim wk As Integer = 0
+        Dim count As Integer = 0
         Dim i As Integer = 0
-        Dim w3 As Integer = 0
-        Dim W1 As String = ""
-        Dim w2 As String = ""
+        Dim intCode As Integer = 0
+        Dim strBuff As String = ""
+        Dim strChar As String = ""
         Dim byteWork() As Byte
 
-        W1 = sBuff '検索バッファにコピー
-        W1 = Replace(W1, "　", "")  '全角スペースを除去
+        strBuff = sBuff '検索バッファにコピー
+        strBuff = Replace(strBuff, "　", "")  '全角スペースを除去
 
-        For i = 1 To Len(W1)        '長さ分回す
-            w2 = Mid(W1, i, 1)      '１文字取り出し
-            w3 = Asc(w2)            '文字コードチェック
+        For i = 1 To Len(strBuff)         '長さ分回す
+            strChar = Mid(strBuff, i, 1)  '１文字取り出し
+            intCode = Asc(strChar)        '文字コードチェック
 
             ' The S suffix makes these Short literals, so values above &H7FFF are negative. Asc
             ' returns double-byte codes in the range -32768 to 32767, so plain Integer literals
             ' here would never match.
-            If Asc(Mid(W1, i, 1)) >= &H829FS And Asc(Mid(W1, i, 1)) <= &H82F1S Then
-            ElseIf Asc(Mid(W1, i, 1)) >= &H8341S And Asc(Mid(W1, i, 1)) <= &H8393S Then
+            If Asc(Mid(strBuff, i, 1)) >= &H829FS And Asc(Mid(strBuff, i, 1)) <= &H82F1S Then
+            ElseIf Asc(Mid(strBuff, i, 1)) >= &H8341S And Asc(Mid(strBuff, i, 1)) <= &H8393S Then
 
-            ElseIf Asc(Mid(W1, i, 1)) >= &H824FS And Asc(Mid(W1, i, 1)) <= &H8258S Then
+            ElseIf Asc(Mid(strBuff, i, 1)) >= &H824FS And Asc(Mid(strBuff, i, 1)) <= &H8258S Then
 
-            ElseIf Asc(Mid(W1, i, 1)) >= &H8260S And Asc(Mid(W1, i, 1)) <= &H8279S Then
+            ElseIf Asc(Mid(strBuff, i, 1)) >= &H8260S And Asc(Mid(strBuff, i, 1)) <= &H8279S Then
 
-            ElseIf Asc(Mid(W1, i, 1)) >= &H8148S And Asc(Mid(W1, i, 1)) <= &H8194S Then
+            ElseIf Asc(Mid(strBuff, i, 1)) >= &H8148S And Asc(Mid(strBuff, i, 1)) <= &H8194S Then
 
-            ElseIf Asc(Mid(W1, i, 1)) = &H8396S Then
+            ElseIf Asc(Mid(strBuff, i, 1)) = &H8396S Then
 
-            ElseIf System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(Chr(w3)) = 2 Then
-                byteWork = System.Text.Encoding.GetEncoding("Shift_JIS").GetBytes(w2)
+            ElseIf System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(Chr(intCode)) = 2 Then
+                byteWork = System.Text.Encoding.GetEncoding("Shift_JIS").GetBytes(strChar)
                 ' A lead byte from 0x88 to 0xE9 is accepted with any trail byte, and 0xEA only
                 ' with a trail byte up to 0xA4. Every other double-byte character adds 1.
                 If byteWork(0) >= &H88 And byteWork(0) < &H98 Then
@@ -1015,13 +1015,13 @@ Check_Error:
                 ElseIf byteWork(0) >= &H98 And byteWork(0) < &HEA Then
                 ElseIf byteWork(0) = &HEA And byteWork(1) <= &HA4 Then
                 Else
-                    wk = wk + 1
+                    count = count + 1
                 End If
             End If
 
         Next
 
-        Return wk
+        Return count
     End Function
 
 #Region "ポイント加算、使用対象外"
@@ -1034,7 +1034,7 @@ Check_Error:
         Dim hFunc As Integer
         Dim hFunc1 As Integer
         Dim iWinErr As Integer, result As Short
-        Dim hFunction As String
+        Dim lpszDevice As String
         Dim count As Long = 0
         On Error GoTo Check_Error
 
@@ -1046,8 +1046,8 @@ Check_Error:
         If MessageBox.Show("ポイントカードを印字します。よろしいですか？", "カード印字", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.No Then Exit Sub
 
         If USEDEVICE = "0" Then
-            hFunction = DEVICE
-            If CRWOpenDevice(hFunction) <> -1 Then
+            lpszDevice = DEVICE
+            If CRWOpenDevice(lpszDevice) <> -1 Then
                 If CRWGetDeviceHandle(lhDev) = 0 Then
 
                 Else
@@ -1059,8 +1059,8 @@ Check_Error:
                 Exit Sub
             End If
         Else
-            hFunction = SERIAL_NO
-            If CRWOpenDevice(hFunction) <> -1 Then
+            lpszDevice = SERIAL_NO
+            If CRWOpenDevice(lpszDevice) <> -1 Then
                 If CRWGetDeviceHandle(lhDev) = 0 Then
 
                 Else
@@ -1134,9 +1134,9 @@ Check_Error:
         Dim hFunc As Integer, lpbData As Integer
         Dim DataSize As Integer
         Dim iWinErr As Integer
-        Dim strSearchKey As String = ""
+        Dim strMedicalNo As String = ""
         Dim byteWork(4096) As Byte
-        Dim wkOut2_2 As String
+        Dim wkWideName As String
         Dim Str As String
         Dim pin As System.Runtime.InteropServices.GCHandle
         Dim enc As System.Text.Encoding
@@ -1187,8 +1187,8 @@ notPrinted:
             End If
         End If
 
-        wkOut2_2 = StrConv(e.PatientName, vbWide).Trim.Replace("　", " ")
-        If SearchedChar(e.PatientName.Trim) <> 0 Or wkOut2_2.Contains("？") Then
+        wkWideName = StrConv(e.PatientName, vbWide).Trim.Replace("　", " ")
+        If SearchedChar(e.PatientName.Trim) <> 0 Or wkWideName.Contains("？") Then
             e.PatientName = String.Empty
 
             strTxt = StrConv(e.KanaName, vbWide)
@@ -1230,54 +1230,54 @@ notPrinted:
         Str = "カルテNo"
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, Str), lhDev, hFunc, iWinErr) Then GoTo Check_Error
 
-        strSearchKey = Space(10)
-        strSearchKey &= e.MedicalNo.Trim()
+        strMedicalNo = Space(10)
+        strMedicalNo &= e.MedicalNo.Trim()
         enc = System.Text.Encoding.GetEncoding("Shift_JIS")
-        Dim bytesSearchKey As Byte() = enc.GetBytes(strSearchKey)
-        If bytesSearchKey.Length >= 10 Then 'check against overflow
-            strSearchKey = enc.GetString(bytesSearchKey, bytesSearchKey.Length - 10, 10)
+        Dim bytesMedicalNo As Byte() = enc.GetBytes(strMedicalNo)
+        If bytesMedicalNo.Length >= 10 Then 'check against overflow
+            strMedicalNo = enc.GetString(bytesMedicalNo, bytesMedicalNo.Length - 10, 10)
         End If
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strMedicalNo), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 30
         If e.MedicalNo2 <> String.Empty Then
-            strSearchKey = Mid(Space(10) & e.MedicalNo2.Trim, Len(Space(10) & e.MedicalNo2.Trim) - 10 + 1, 10)
-            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+            strMedicalNo = Mid(Space(10) & e.MedicalNo2.Trim, Len(Space(10) & e.MedicalNo2.Trim) - 10 + 1, 10)
+            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strMedicalNo), lhDev, hFunc, iWinErr) Then GoTo Check_Error
             rowPosition += 30
         End If
         If e.MedicalNo3 <> String.Empty Then
-            strSearchKey = Mid(Space(10) & e.MedicalNo3.Trim, Len(Space(10) & e.MedicalNo3.Trim) - 10 + 1, 10)
-            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strSearchKey), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+            strMedicalNo = Mid(Space(10) & e.MedicalNo3.Trim, Len(Space(10) & e.MedicalNo3.Trim) - 10 + 1, 10)
+            If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 140, rowPosition, 1, strMedicalNo), lhDev, hFunc, iWinErr) Then GoTo Check_Error
             rowPosition += 30
         End If
         If e.WriteKanaName Then
             If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, wkName), lhDev, hFunc, iWinErr) Then GoTo Check_Error
             rowPosition += 30
         End If
-        Dim wkAoSum As String
+        Dim wkSama As String
         ' Unlike PrintCard, a full-width space comes before 様 here.
-        wkAoSum = ChrW(&H1B) & "e00　様"
-        e.PatientName = e.PatientName & wkAoSum
+        wkSama = ChrW(&H1B) & "e00　様"
+        e.PatientName = e.PatientName & wkSama
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, e.PatientName.Trim), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 60
 
-        Dim context As String
+        Dim wkVisitedDate As String
         If e.VisitedDate <> Nothing Then
-            context = "来院日　  " & Format(e.VisitedDate, "yyyy/MM/dd")
+            wkVisitedDate = "来院日　  " & Format(e.VisitedDate, "yyyy/MM/dd")
         Else
-            context = "来院日　"
+            wkVisitedDate = "来院日　"
         End If
 
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, context), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, wkVisitedDate), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 35
 
         rowPosition += 30
 
-        Dim wkNextDt1, wkNextTime As String
+        Dim wkNextDate, wkNextTime As String
         If e.NextVisitDate <> Nothing Then
-            wkNextDt1 = e.NextVisitDate.Date.ToString("yyyy/MM/dd")
+            wkNextDate = e.NextVisitDate.Date.ToString("yyyy/MM/dd")
             wkNextTime = e.NextVisitDate.ToString("HH:mm")
         Else
-            wkNextDt1 = String.Empty
+            wkNextDate = String.Empty
             wkNextTime = String.Empty
         End If
 
@@ -1285,7 +1285,7 @@ notPrinted:
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 0, rowPosition, 1, Str), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 35
 
-        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 40, rowPosition, 1, wkNextDt1), lhDev, hFunc, iWinErr) Then GoTo Check_Error
+        If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 40, rowPosition, 1, wkNextDate), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         If Not Print_CRWResultFunction(CRWPrintData(lhDev, iWinErr, hFunc, 210, rowPosition, 1, wkNextTime), lhDev, hFunc, iWinErr) Then GoTo Check_Error
         rowPosition += 35
 
