@@ -82,7 +82,7 @@ Public Class CardRWManagerNoPoint
         Dim lp As Long
 		Dim iSts As Short
 		Dim dwParam As Integer
-		Dim dwReadBuf As Integer
+		Dim dwMode As Integer
 		Dim lFunction As Integer
 		Dim lWinErr As Integer
 		Dim dwRet As Integer
@@ -122,8 +122,8 @@ Public Class CardRWManagerNoPoint
         ' the device is closed.
         If blnini = False Then
             'カード処理開始
-            dwReadBuf = 0
-            iSts = CRWInitial(lhDev, dwRet, lFunction, dwReadBuf)
+            dwMode = 0
+            iSts = CRWInitial(lhDev, dwRet, lFunction, dwMode)
             If iSts <> 0 Then
                 MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
                 ' When CRWGetDeviceHandle returns a positive value, that value replaces lhDev
@@ -286,7 +286,7 @@ E_Rtn:
 	Public Shared Sub WritePointCard(ByVal sender As Object, ByVal e As WritePointCardEventArgs)
 		Dim iSts As Short
 		Dim dwParam As Integer
-		Dim dwReadBuf As Integer
+		Dim dwMode As Integer
 		Dim lFunction As Integer
 		Dim lWinErr As Integer
 		Dim dwRet As Integer
@@ -338,8 +338,8 @@ E_Rtn:
         ' after 101 polls closes the device.
         If blnini = False Then
             'カード処理開始
-            dwReadBuf = 0
-            iSts = CRWInitial(lhDev, dwRet, lFunction, dwReadBuf)
+            dwMode = 0
+            iSts = CRWInitial(lhDev, dwRet, lFunction, dwMode)
             If iSts <> 0 Then
                 MsgBox("ポイントカードの接続が確認できません。", MsgBoxStyle.Critical, "確認")
                 GoTo Device_Close
@@ -400,26 +400,26 @@ E_Rtn:
 	''' error and closes the function handle, so no error reaches the caller.
 	''' </summary>
 	Private Shared Sub PrintCard(ByVal sender As Object, ByVal e As WritePointCardEventArgs)
-        Dim lpData1 As Integer
-        Dim lpData2 As Integer
-		Dim lpData3 As Integer
-        Dim lpData As Integer
-        Dim lpData4 As Integer
+        Dim lISO1 As Integer
+        Dim lISO2 As Integer
+		Dim lISO3 As Integer
+        Dim rowPosition As Integer
+        Dim lJIS2 As Integer
         Dim chrData(4096) As Byte
 		Dim sData(3) As String
 		Dim lDataSize As Integer
 		Dim iSts As Integer
 		Dim tmpPatientName As String
 		Dim lp As Short
-		Dim TestData As String = ""
-		Dim flag_kanji As Boolean
+		Dim strCardPatientNo As String = ""
+		Dim flag_long As Boolean
 		Dim tmp_kanaName As String
-		Dim tmpKanji As String
-		Dim param As Integer
+		Dim tmpKana As String
+		Dim flag_other As Integer
 		Dim dwprogress As Integer
 		Dim lFunction As Integer
 		Dim lWinErr As Integer
-		Dim msg4 As String
+		Dim tmpText As String
 
         On Error GoTo E_Rtn
 
@@ -431,7 +431,7 @@ E_Rtn:
         End If
 
         'PATIENT_IDが異なれば新規カード発行
-        Dim objSerialData As New System.Text.ASCIIEncoding
+        Dim asciiEnc As New System.Text.ASCIIEncoding
         ' The buffer is pinned so the native call can write into it at a fixed address. It is
         ' freed straight after the call, so the address must not be used again. The address
         ' travels as a 32-bit Integer to match the declaration.
@@ -450,22 +450,22 @@ E_Rtn:
         ElseIf lDataSize > chrData.Length Then
             lDataSize = chrData.Length
         End If
-        TestData = objSerialData.GetString(chrData, 0, lDataSize)
+        strCardPatientNo = asciiEnc.GetString(chrData, 0, lDataSize)
         ' An empty stripe counts as a blank card and is overwritten without asking. Only a
         ' different non-empty value prompts. The compare is on text, so "0123" against a PatientID
         ' of 123 counts as different.
-        If TestData <> "" Then
-            If TestData <> e.PatientID.ToString Then
-                param = 1
+        If strCardPatientNo <> "" Then
+            If strCardPatientNo <> e.PatientID.ToString Then
+                flag_other = 1
             Else
-                param = 0
+                flag_other = 0
             End If
         Else
-            param = 0
+            flag_other = 0
         End If
 
 
-        If param <> 0 Then
+        If flag_other <> 0 Then
             If MessageBox.Show("カードが違います。上書きしてもよろしいですか？", "確認", System.Windows.Forms.MessageBoxButtons.YesNo) = System.Windows.Forms.DialogResult.No Then GoTo E_Rtn
         End If
 
@@ -474,7 +474,7 @@ E_Rtn:
             'フリガナあるか確認
             tmp_kanaName = StrConv(e.KanaName.Trim(), VbStrConv.Wide).Replace("　", " ")
             If Len(tmp_kanaName) > 10 Then
-                flag_kanji = True
+                flag_long = True
                 tmp_kanaName = Mid(tmp_kanaName, 1, 10)
             End If
         End If
@@ -487,13 +487,13 @@ E_Rtn:
         If SearchedChar(tmpPatientName) <> 0 Then
             '使用不能文字があった場合は、フリガナに差し替え
             e.PatientName = String.Empty
-            tmpKanji = StrConv(e.KanaName, VbStrConv.Wide)
-            For lp = 1 To Len(tmpKanji)
-                e.PatientName = e.PatientName & fn_GetChr(Mid(tmpKanji, lp, 1))
+            tmpKana = StrConv(e.KanaName, VbStrConv.Wide)
+            For lp = 1 To Len(tmpKana)
+                e.PatientName = e.PatientName & fn_GetChr(Mid(tmpKana, lp, 1))
             Next
 
             tmp_kanaName = String.Empty
-            flag_kanji = False
+            flag_long = False
 
         End If
 
@@ -505,13 +505,13 @@ E_Rtn:
             ' Truncation to 10 characters happens before the prefix is added, so the prefix is
             ' never cut.
             e.PatientName = Chr(27) & "e10" & e.PatientName
-            flag_kanji = True
+            flag_long = True
         Else
             e.PatientName = Chr(27) & "e20" & e.PatientName
         End If
 
         '漢字（フリガナ）が10文字を超える場合はメッセージ
-        If flag_kanji Then
+        If flag_long Then
             If MessageBox.Show("患者名" & IIf(e.WriteKanaName = True, "またはフリガナ", "") & "が長いため、全て印字することができません。" & vbCrLf & "このまま印字してもよろしいですか？", "確認", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.No Then
                 GoTo E_Rtn
             End If
@@ -531,11 +531,11 @@ E_Rtn:
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        iSts = CRWMSResultVerify(lhDev, dwprogress, lFunction, lpData1, lpData2, lpData3, lpData4)
+        iSts = CRWMSResultVerify(lhDev, dwprogress, lFunction, lISO1, lISO2, lISO3, lJIS2)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        If lpData1 <> 0 Then
+        If lISO1 <> 0 Then
             MsgBox("磁気データを書き込めません。再度処理をしてください。", MsgBoxStyle.Critical, "ｴﾗｰ")
             GoTo E_Rtn
         End If
@@ -550,86 +550,86 @@ E_Rtn:
             GoTo E_Rtn
         End If
 
-        ' lpData is the Y position of the next row. With MedicalNo2, MedicalNo3 and kana all
+        ' rowPosition is the Y position of the next row. With MedicalNo2, MedicalNo3 and kana all
         ' present, the numbers print at 0, 30 and 60, kana at 90 and the name at 120. The visit
         ' date follows at 180, the next-visit title at 215, the next date and time at 250, and
         ' Message1 at 285.
-        lpData = 0
+        rowPosition = 0
         'カルテNoが右寄せ表示になっている
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, "カルテNo")
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, rowPosition, 1, "カルテNo")
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
 
         '右寄せ表示の換わりに、スペースを入れる
-        msg4 = Space(10) + e.MedicalNo.Trim()
+        tmpText = Space(10) + e.MedicalNo.Trim()
         Dim enc As Encoding = Encoding.GetEncoding("Shift_JIS")
-        Dim src As Byte() = enc.GetBytes(msg4)
+        Dim src As Byte() = enc.GetBytes(tmpText)
         If src.Length >= 10 Then
-            msg4 = enc.GetString(src, src.Length - 10, 10)
+            tmpText = enc.GetString(src, src.Length - 10, 10)
         End If
 
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 140, lpData, 1, msg4)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 140, rowPosition, 1, tmpText)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        lpData = lpData + 30
+        rowPosition = rowPosition + 30
 
         '２つめのID
         If e.MedicalNo2 <> String.Empty Then
             ' Same right-alignment, but counted in characters instead of bytes. For "45" Len is 12
             ' and the start is 3, giving 8 spaces and "45".
-            msg4 = Mid((Space(10) & e.MedicalNo2.Trim()), (Len(Space(10) & e.MedicalNo2.Trim()) - 10) + 1, 10)
-            iSts = CRWPrintData(lhDev, dwprogress, lFunction, 140, lpData, 1, msg4)
+            tmpText = Mid((Space(10) & e.MedicalNo2.Trim()), (Len(Space(10) & e.MedicalNo2.Trim()) - 10) + 1, 10)
+            iSts = CRWPrintData(lhDev, dwprogress, lFunction, 140, rowPosition, 1, tmpText)
             If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
                 GoTo E_Rtn
             End If
-            lpData = lpData + 30
+            rowPosition = rowPosition + 30
         End If
 
         '３つめのID
         If e.MedicalNo3 <> String.Empty Then
-            msg4 = Mid((Space(10) & e.MedicalNo3.Trim()), (Len(Space(10) & e.MedicalNo3.Trim()) - 10) + 1, 10)
-            iSts = CRWPrintData(lhDev, dwprogress, lFunction, 140, lpData, 1, msg4)
+            tmpText = Mid((Space(10) & e.MedicalNo3.Trim()), (Len(Space(10) & e.MedicalNo3.Trim()) - 10) + 1, 10)
+            iSts = CRWPrintData(lhDev, dwprogress, lFunction, 140, rowPosition, 1, tmpText)
             If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
                 GoTo E_Rtn
             End If
-            lpData = lpData + 30
+            rowPosition = rowPosition + 30
         End If
 
 
         If e.WriteKanaName Then
-            iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, tmp_kanaName)
+            iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, rowPosition, 1, tmp_kanaName)
             If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
                 GoTo E_Rtn
             End If
-            lpData = lpData + 30
+            rowPosition = rowPosition + 30
         End If
 
 
         ' "様" carries its own Chr(27) & "e00" prefix and is appended after the name.
         Dim tmpName As String = Chr(27) & "e00様"
         e.PatientName = e.PatientName & tmpName
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, e.PatientName.Trim())
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, rowPosition, 1, e.PatientName.Trim())
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        lpData = lpData + 60
+        rowPosition = rowPosition + 60
 
 
         '来院日 有り　印字
         If e.VisitedDate <> DateTime.MinValue Then
-            msg4 = "来院日　  " & Format(e.VisitedDate, "yyyy/MM/dd")
+            tmpText = "来院日　  " & Format(e.VisitedDate, "yyyy/MM/dd")
         Else
-            msg4 = "来院日　"
+            tmpText = "来院日　"
         End If
 
         '来院日
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, msg4)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, rowPosition, 1, tmpText)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        lpData = lpData + 35
+        rowPosition = rowPosition + 35
 
         Dim strNextDate As String
         Dim strNextTime As String
@@ -643,44 +643,44 @@ E_Rtn:
             strNextTime = String.Empty
         End If
 
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, lpData, 1, e.NextVisitTitle)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, rowPosition, 1, e.NextVisitTitle)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        lpData = lpData + 35
+        rowPosition = rowPosition + 35
 
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 40, lpData, 1, strNextDate)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 40, rowPosition, 1, strNextDate)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 210, lpData, 1, strNextTime)
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 210, rowPosition, 1, strNextTime)
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        lpData = lpData + 35
+        rowPosition = rowPosition + 35
 
         '文字コード変換 (ｶﾞ のように濁点・半濁点の付く文字は二文字で一つのコード)
         For lp = 1 To Len(e.Message1)
-            msg4 = Mid(e.Message1, lp, 2)
-            If fn_GetChr(msg4) <> msg4 Then lp = lp + 1 Else msg4 = Mid(e.Message1, lp, 1)
-            sData(1) = sData(1) + fn_GetChr(msg4)
+            tmpText = Mid(e.Message1, lp, 2)
+            If fn_GetChr(tmpText) <> tmpText Then lp = lp + 1 Else tmpText = Mid(e.Message1, lp, 1)
+            sData(1) = sData(1) + fn_GetChr(tmpText)
         Next
         For lp = 1 To Len(e.Message2)
-            msg4 = Mid(e.Message2, lp, 2)
-            If fn_GetChr(msg4) <> msg4 Then lp = lp + 1 Else msg4 = Mid(e.Message2, lp, 1)
-            sData(2) = sData(2) + fn_GetChr(msg4)
+            tmpText = Mid(e.Message2, lp, 2)
+            If fn_GetChr(tmpText) <> tmpText Then lp = lp + 1 Else tmpText = Mid(e.Message2, lp, 1)
+            sData(2) = sData(2) + fn_GetChr(tmpText)
         Next
         For lp = 1 To Len(e.Message3)
-            msg4 = Mid(e.Message3, lp, 2)
-            If fn_GetChr(msg4) <> msg4 Then lp = lp + 1 Else msg4 = Mid(e.Message3, lp, 1)
-            sData(3) = sData(3) + fn_GetChr(msg4)
+            tmpText = Mid(e.Message3, lp, 2)
+            If fn_GetChr(tmpText) <> tmpText Then lp = lp + 1 Else tmpText = Mid(e.Message3, lp, 1)
+            sData(3) = sData(3) + fn_GetChr(tmpText)
         Next
 
-        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, lpData, 1, sData(1))
+        iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, rowPosition, 1, sData(1))
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
         End If
-        lpData = lpData + 30
+        rowPosition = rowPosition + 30
 
         ' The second and third message lines print only when MedicalNo2 is empty. Message2 is
         ' skipped only when both WriteDeposit and WriteKanaName are set. Message3 prints only when
@@ -690,19 +690,19 @@ E_Rtn:
             'メッセージ2にセットがなく、預り金と無くフリガナある場合はフリガナとメッセージ3の関係
 
             If Not ((e.WriteDeposit = True) AndAlso (e.WriteKanaName = True)) Then
-                iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, lpData, 1, sData(2))
+                iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, rowPosition, 1, sData(2))
                 If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
                     GoTo E_Rtn
                 End If
-                lpData = lpData + 30
+                rowPosition = rowPosition + 30
             End If
 
             If Not ((e.WriteDeposit = True) OrElse (e.WriteKanaName = True)) Then
-                iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, lpData, 1, sData(3))
+                iSts = CRWPrintData(lhDev, dwprogress, lFunction, 10, rowPosition, 1, sData(3))
                 If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
                     GoTo E_Rtn
                 End If
-                lpData = lpData + 30
+                rowPosition = rowPosition + 30
             End If
 
         End If
