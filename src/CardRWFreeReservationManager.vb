@@ -639,17 +639,17 @@ Err_Handle:
         Dim lISO3 As Integer
         Dim lJIS2 As Integer
 
-        Dim bRead As String = ""
+        Dim strCardPatientNo As String = ""
         Dim bytData(4096) As Byte
         Dim lpBuffer As Integer
-        Dim iLengh As Integer
+        Dim iLength As Integer
 
         Dim bWarning As Boolean
         Dim DirPos As Integer
 
-        Dim Hiduke As String
+        Dim strValue As String
 
-        Dim Hanmoto As String
+        Dim strDeposit As String
         Dim strMsg As String
         Dim strKanaName As String
         Dim st As String
@@ -674,15 +674,15 @@ Err_Handle:
         lpBuffer = handle.AddrOfPinnedObject().ToInt32()
 
         'MS書き込みバージョンでカルテチェック
-        iSts = CRWGetMSData(lhDev, lWinErr, wFct, 10, iLengh, lpBuffer)
+        iSts = CRWGetMSData(lhDev, lWinErr, wFct, 10, iLength, lpBuffer)
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         'カルテ№と一致しているかチェック
-        bRead = encoding.GetString(bytData, 0, iLengh)
+        strCardPatientNo = encoding.GetString(bytData, 0, iLength)
         ' An empty read skips the prompt. A stored ID that differs from PatientID asks before
         ' overwriting, and No leaves the stripe untouched.
-        If bRead <> "" Then
-            If bRead <> e.PatientID.ToString Then
+        If strCardPatientNo <> "" Then
+            If strCardPatientNo <> e.PatientID.ToString Then
                 If System.Windows.Forms.MessageBox.Show("カードが違います。" & _
                         "上書きしてもよろしいですか？", _
                         "確認", System.Windows.Forms.MessageBoxButtons.YesNo) = DialogResult.No Then
@@ -836,12 +836,12 @@ Err_Handle:
         ' Formats with thousands separators and a P suffix, padded to 10. For example, 12345
         ' becomes "   12,345P".
         If e.AddingPoint = 0 Then
-            Hiduke = "0P"
+            strValue = "0P"
         Else
-            Hiduke = Format(e.AddingPoint, "#,###,##0") & "P"
+            strValue = Format(e.AddingPoint, "#,###,##0") & "P"
         End If
 
-        iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, Hiduke.PadLeft(10))
+        iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, strValue.PadLeft(10))
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
         DirPos += 30
 
@@ -850,11 +850,11 @@ Err_Handle:
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         If e.UsedPoint = 0 Then
-            Hiduke = "0P"
+            strValue = "0P"
         Else
-            Hiduke = Format(e.UsedPoint, "#,###,##0") & "P"
+            strValue = Format(e.UsedPoint, "#,###,##0") & "P"
         End If
-        iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, Hiduke.PadLeft(10))
+        iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, strValue.PadLeft(10))
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         DirPos += 30
@@ -864,9 +864,9 @@ Err_Handle:
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
         ' A negative balance keeps its sign, for example "-1,234P".
-        Hiduke = Format(e.PointBalance, "#,###,##0") & "P"
+        strValue = Format(e.PointBalance, "#,###,##0") & "P"
 
-        iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, Hiduke.PadLeft(10))
+        iSts = CRWPrintData(lhDev, lWinErr, wFct, 140, DirPos, 1, strValue.PadLeft(10))
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
         DirPos += 30
 
@@ -884,8 +884,8 @@ Err_Handle:
 
             ' Padded to 11 at x 115, including 円. For example, 50000 becomes "50,000円", which is 7
             ' characters, so 4 spaces are added in front.
-            Hanmoto = Format(e.Deposit, "#,###,##0") & "円"
-            iSts = CRWPrintData(lhDev, lWinErr, wFct, 115, DirPos, 1, Hanmoto.PadLeft(11))
+            strDeposit = Format(e.Deposit, "#,###,##0") & "円"
+            iSts = CRWPrintData(lhDev, lWinErr, wFct, 115, DirPos, 1, strDeposit.PadLeft(11))
             If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
             DirPos += 30
@@ -902,16 +902,16 @@ Err_Handle:
         DirPos += 35
         ' 次回検診時期
         If e.NextVisitDate <> Nothing Then
-            Hiduke = e.NextVisitDate.Date.ToString("yyyy/MM/dd")
+            strValue = e.NextVisitDate.Date.ToString("yyyy/MM/dd")
             ' st now carries VIsitTime to the message line printed at x 40 below.
             st = e.VIsitTime
         Else
-            Hiduke = String.Empty
+            strValue = String.Empty
             st = String.Empty
 
 
         End If
-        iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, e.NextVisitTitle & "  " & Hiduke)
+        iSts = CRWPrintData(lhDev, lWinErr, wFct, 0, DirPos, 1, e.NextVisitTitle & "  " & strValue)
         If Not Print_CRWResultFunction(iSts, lhDev, wFct, lWinErr) Then GoTo ESC
 
 
@@ -1227,25 +1227,25 @@ Err_Handle:
     Public Shared Function SearchedChar(ByRef sBuff As String) As Short
 
         Dim byteCount As Integer
-        Dim lbuf As Integer = 0
+        Dim lCode As Integer = 0
         Dim lLen As Integer
         Dim lCnt As Integer = 0
-        Dim lCnt2 As Integer = 0
+        Dim lGaijiCount As Integer = 0
         Dim strGaiji As String = ""
-        Dim stBox As String
+        Dim stChar As String
 
         '外字と判定した文字数を返します。
         SearchedChar = 0
 
-        stBox = ""
+        stChar = ""
 
         strGaiji = sBuff
         strGaiji = Replace(strGaiji, "　", "")
 
         lLen = Len(strGaiji)
         For lCnt = 1 To lLen
-            stBox = Mid(strGaiji, lCnt, 1)
-            lbuf = Asc(stBox)
+            stChar = Mid(strGaiji, lCnt, 1)
+            lCode = Asc(stChar)
 
             ' Asc returns the value in the current ANSI code page. Characters in these listed
             ' ranges are skipped without further checks.
@@ -1259,11 +1259,11 @@ Err_Handle:
 
                 Dim byteArray() As Byte
 
-                byteCount = System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(Chr(lbuf))
+                byteCount = System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(Chr(lCode))
 
                 If byteCount = 2 Then
                     '文字列を一文字ごとにバイト配列へ変換し、頭が10進数で136～151は漢字なので無視してループ
-                    byteArray = System.Text.Encoding.GetEncoding("Shift_JIS").GetBytes(stBox)
+                    byteArray = System.Text.Encoding.GetEncoding("Shift_JIS").GetBytes(stChar)
 
                     ' Together these tests ignore lead bytes 136 through 234, with trail-byte
                     ' limits at 152 and 234. Any other two-byte character is counted.
@@ -1276,7 +1276,7 @@ Err_Handle:
                     ElseIf byteArray(0) = 234 And byteArray(1) <= 164 Then
                         '無視
                     Else
-                        lCnt2 = lCnt2 + 1
+                        lGaijiCount = lGaijiCount + 1
                     End If
                 End If
 
@@ -1284,7 +1284,7 @@ Err_Handle:
         Next lCnt
 
         ' The result is a Short, so the count is limited to 32767.
-        SearchedChar = lCnt2
+        SearchedChar = lGaijiCount
 
     End Function
 
