@@ -608,8 +608,8 @@ E_Rtn:
 
 
         ' "様" carries its own Chr(27) & "e00" prefix and is appended after the name.
-        Dim tmpName As String = Chr(27) & "e00様"
-        e.PatientName = e.PatientName & tmpName
+        Dim tmpSama As String = Chr(27) & "e00様"
+        e.PatientName = e.PatientName & tmpSama
         iSts = CRWPrintData(lhDev, dwprogress, lFunction, 0, rowPosition, 1, e.PatientName.Trim())
         If Not Print_CRWResultFunction(iSts, lhDev, lFunction, lWinErr) Then
             GoTo E_Rtn
